@@ -74,7 +74,7 @@ Public Class CAT
                     End Select
                     ' The reply goes back to the caller through the ByRef argument.
                     CATcmd = res 'res returned to caller
-                    MsgBox("Response: " + res, MsgBoxStyle.Information, "CAT command")
+                    If Not bNoMsg Then MsgBox("Response: " + res, MsgBoxStyle.Information, "CAT command")
                 ElseIf (a > -1) Then 'setting values
                     Dim val As Integer = 0
                     ' The parameter must parse as an Integer, otherwise nothing is sent. For

@@ -264,7 +264,7 @@ Partial Public Class Form1
 #End Region
 End Class
 
-Class estado
+Public Class estado
     Private numBandas As Integer = Form1.tblFrNoms.Length
     ''' <summary>
     ''' VB array bounds are upper bounds, so there are numBandas+1 bands and mem is (numBandas+1) x

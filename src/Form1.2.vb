@@ -65,8 +65,8 @@ Partial Public Class Form1
     Public initiated As Boolean = False
     Private path As String = Application.ExecutablePath
 
-    Private VID As UInt32 = &H6017 ' The Vendor ID
-    Private PID As UInt32 = &H262B  ' The Product ID
+    Public VID As UInt32 = &H6017 ' The Vendor ID
+    Public PID As UInt32 = &H262B  ' The Product ID
 
     ''' <summary>
     ''' This is read once, when the form instance is created, and is not refreshed by itself.
@@ -96,19 +96,19 @@ Partial Public Class Form1
     Dim bmpBtnMemOFF(2) As Bitmap
     Dim bmpBtnMemON(2) As Bitmap
 
-    Dim vpbTxt(6) As PictureBox
+    Public vpbTxt(6) As PictureBox
     ''' <summary>
     ''' An upper bound of 4 gives five text boxes, one for each of pbMem1 to pbMem5.
     ''' </summary>
     Dim vtbTxtMem(4) As ZBobb.AlphaBlendTextBox
 
-    Dim scaleIni As Integer = 95
+    Public scaleIni As Integer = 95
     Dim scaleFin As Integer = 690
     ''' <summary>
     ''' Field initializers run in declaration order, so this must stay below scaleIni and scaleFin.
     ''' Here scaleW is 690 - 95 = 595. Placed above them, it would be 0.
     ''' </summary>
-    Dim scaleW As Integer = scaleFin - scaleIni
+    Public scaleW As Integer = scaleFin - scaleIni
 
 #End Region
 

@@ -16,9 +16,6 @@ Partial Public Class Form1
 
     Public WithEvents tbMemDummy As ZBobb.AlphaBlendTextBox
 
-    Public Shared tblFr()()() As Decimal 'fichero decimal, cada fila son 4,5 Mhz, y cara columna (0,1) com A,B
-    Public Shared tblIniFin()() As Double 'For minimum and maximum limit Fre Table and deltas
-
     Public Shared Property bError As Boolean
         Get
             Return bError1

@@ -727,7 +727,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub Step_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs)
+    Private Sub Step_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles pbStep1.Paint, pbStep2.Paint, pbStep5.Paint, pbStep10.Paint
         Dim p As PictureBox = DirectCast(sender, PictureBox)
 
         Dim i As Integer

@@ -8,7 +8,6 @@ Partial Public Class Form1
 #End Region
 
 #Region " Variables globales "
-    Public Shared Property bError As Boolean
 #End Region
 #Region " Manejo del form "
 #Region " Manejo del knob "

@@ -18,8 +18,6 @@ Partial Public Class Form1
     'PAra llevar el control
 
 
-    Public Shared Property bError As Boolean
-
     'PAra reprogramar
 
 #End Region

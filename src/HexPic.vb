@@ -1,5 +1,7 @@
 Imports System.IO
 
+Namespace ClassDLL_SCI
+
 ''' <summary>
 ''' Parses one Intel HEX record per Add call and accumulates word addresses in dir and values in
 ''' val, kept at matching indexes.
@@ -311,3 +313,5 @@ Public Class HexPic
 		Return (Right(sCc, 2))
 	End Function
 End Class
+
+End Namespace
