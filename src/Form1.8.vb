@@ -616,6 +616,7 @@ l5:
             state.cat1.getCmd(True, True)
 
             If Not (bIsConnected) Then Exit Sub
+            tmr1Start()
 
         Catch Ex As Exception
             ' A failure in the poll disconnects, flags RS232 error 3 and stops the timer; nothing
