@@ -22,6 +22,11 @@ Public Module App
     ''' <summary>Unit plugged in, program running and connected, no flag left from a test.</summary>
     Public Sub Ensure()
         Plug()
+        If Form IsNot Nothing AndAlso Not Form.IsDisposed AndAlso Form1.bIsConnected AndAlso Not RS232.xj.IsOpen Then
+            ' A test that failed left the link closed: start afresh.
+            Form1.bError1 = False
+            CloseProgram()
+        End If
         If Form Is Nothing OrElse Form.IsDisposed Then StartProgram()
         WaitFor(Function() Form1.bIsConnected, "the program did not connect to the unit")
         UI(Sub()

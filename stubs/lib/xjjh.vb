@@ -77,8 +77,12 @@ Namespace xjjh
             Dim limit As Date = Now.AddMilliseconds(waitMs)
             Do While p IsNot Nothing AndAlso buf.Count < count
                 Dim ms As Integer = CInt((limit - Now).TotalMilliseconds)
+                If ms <= 0 Then Exit Do
                 Dim fds() As Pollfd = {New Pollfd With {.fd = p.Handle, .events = PollEvents.POLLIN}}
-                If ms <= 0 OrElse Syscall.poll(fds, ms) <= 0 OrElse (fds(0).revents And PollEvents.POLLIN) = 0 Then Exit Do
+                Dim r As Integer = Syscall.poll(fds, ms)
+                ' A signal (the runtime's own, for its garbage collector) cuts the wait short.
+                If r < 0 AndAlso Stdlib.GetLastError() = Errno.EINTR Then Continue Do
+                If r <= 0 OrElse (fds(0).revents And PollEvents.POLLIN) = 0 Then Exit Do
                 Dim b(255) As Byte
                 Dim n As Integer = p.Read(b, 0, b.Length)
                 If n <= 0 Then Exit Do
