@@ -32,6 +32,8 @@ Public Class LinkTests
         Try
             App.Run("Timer1_Tick", Nothing, EventArgs.Empty)
             Assert.True(Form1.bPTT)
+            ' The poll goes on, to see the rig go back to receive.
+            Assert.True(App.UI(Function() App.Field(Of Timer)("Timer1").Enabled))
             Assert.True(onAir() > 10)
             Dim c As Integer = App.CVal
             App.Key(Keys.Right)

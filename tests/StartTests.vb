@@ -75,23 +75,21 @@ Public Class StartTests
         Assert.Contains("test message", last)
         Assert.Contains("InvalidOperationException: the link broke", last)
 
-        Dim shown As String = App.UI(Function()
-                                         Using f As New formLog
-                                             f.Show()
-                                             Return f.Controls("txtLog").Text
-                                         End Using
-                                     End Function)
-        Assert.EndsWith(last & vbCrLf, shown)
+        Assert.EndsWith(last & vbCrLf, Loaded(Of formLog)("txtLog"))
     End Sub
 
     <Fact>
     Public Sub AboutWindowShowsTheProgramVersion()
-        Dim text As String = App.UI(Function()
-                                        Using f As New Form3
-                                            f.Show()
-                                            Return f.Controls("Label2").Text
-                                        End Using
-                                    End Function)
-        Assert.Equal("Version " & Application.ProductVersion, text)
+        Assert.Equal("Version " & Application.ProductVersion, Loaded(Of Form3)("Label2"))
     End Sub
+
+    ''' <summary>The text of a control of one of the program's windows, once that window has loaded.</summary>
+    Private Shared Function Loaded(Of T As {Form, New})(ByVal control As String) As String
+        Return App.UI(Function()
+                          Using f As New T
+                              f.Show()
+                              Return f.Controls(control).Text
+                          End Using
+                      End Function)
+    End Function
 End Class
