@@ -100,13 +100,13 @@ Public Class C_Panel
             e.Graphics.DrawImage(My.Resources.Aguja, aguja, 8)
             posVPB = My.Resources.cristal_dial.Height - 22
             ' Band 6 shows BandON at x 158. Other non-zero bands show bmpFr at 292 and bmpC at
-            ' 325. Band 0 shows neither.
+            ' 391, clear of the frequency text. Band 0 shows neither.
             If frm.state.cur_iBand = 6 Then
                 e.Graphics.DrawImage(My.Resources.BandON, New Point(32 * 4 + 30, posVPB + 4))
             ElseIf frm.state.cur_iBand <> 0 Then
                 If Not frm.bmpFr Is Nothing Then
                     e.Graphics.DrawImage(frm.bmpFr, (9 + 2) * (32 + 1) - 2 - 64 - 5, posVPB)
-                    e.Graphics.DrawImage(frm.bmpC, (10 + 2) * (32 + 1) - 2 - 64 - 5, posVPB)
+                    e.Graphics.DrawImage(frm.bmpC, (12 + 2) * (32 + 1) - 2 - 64 - 5, posVPB)
                 End If
             End If
 

@@ -144,8 +144,9 @@ Partial Public Class Form1
         End If
     End Sub
     Public Sub dspDialFrm()
-        ' Nothing is redrawn while C is unchanged.
-        If oldTunningValue = state.curState.CVal Then Exit Sub
+        ' Nothing is redrawn while C and the band are unchanged.
+        Static oldBand As Integer
+        If oldTunningValue = state.curState.CVal AndAlso oldBand = state.cur_iBand Then Exit Sub
         If Not bStopPaso_x_1 Then
             Dim vi_Newloc() As Single = {getPosFromCVal(oldTunningValue), getPosFromCVal(state.curState.CVal)}
             Dim vi_OldLoc As New Rectangle(vi_Newloc(0), 0, 7, Panel1.Height)
@@ -172,6 +173,7 @@ Partial Public Class Form1
         End If
         ' Updated even when redraw is stopped, so that value is not drawn later.
         oldTunningValue = state.curState.CVal
+        oldBand = state.cur_iBand
     End Sub
     Public Sub panel1_refresh()
         If Panel1.InvokeRequired Then

@@ -21,6 +21,19 @@ Public Class JobsTests
     End Sub
 
     <Fact>
+    Public Sub ABandChangeRedrawsTheFrequencyAtTheSameCapacitor()
+        ' Bands C and A both at CP125: the frequency readout is band C's, not band A's.
+        App.Press("pbBandC")
+        App.Tune(125)
+        App.Press("pbBandA")
+        App.Tune(125)
+        Dim before As Bitmap = App.UI(Function() New Bitmap(Form.bmpFr))
+        App.Press("pbBandC")
+        Dim after As Bitmap = App.UI(Function() New Bitmap(Form.bmpFr))
+        Assert.True(App.Drawn(before, after) + App.Drawn(after, before) > 0)
+    End Sub
+
+    <Fact>
     Public Sub TuningMovesTheCapacitorByTheStepWithinTheBandsLimits()
         App.Press("pbBandB")
         App.Run("pbStep_Click", App.Ctl(Of PictureBox)("pbStep5"), EventArgs.Empty)
@@ -186,4 +199,5 @@ Public Class JobsTests
         App.Run("pbStep_Click", App.Ctl(Of PictureBox)("pbStep2"), EventArgs.Empty)
         Assert.False(Form1.bStopPaso_x_1)
     End Sub
+
 End Class
