@@ -520,8 +520,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub btnMinimize_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnMinimize.Click
-        ' 2 is the Win32 show-minimized command.
-        dll.ShowWindow(Me.Handle, 2) ' Para que muestre el Taskbar, minimize
+        Me.WindowState = FormWindowState.Minimized ' Para que muestre el Taskbar, minimize
         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.Fixed3D
     End Sub
 

@@ -200,4 +200,15 @@ Public Class JobsTests
         Assert.False(Form1.bStopPaso_x_1)
     End Sub
 
+    <Fact>
+    Public Sub MinimizeLeavesTheProgramRunning()
+        App.Run("btnMinimize_Click", Form, EventArgs.Empty)
+        ' Mono's X11 driver asks the window manager for the state; with none under xvfb the
+        ' window is not iconified, reports Normal, and OnResize takes the 3D border off again.
+        Assert.Equal(FormWindowState.Normal, App.UI(Function() Form.WindowState))
+        Assert.Equal(FormBorderStyle.None, App.UI(Function() Form.FormBorderStyle))
+        App.ClearPrinted()
+        App.Press("pbBandD")
+        Assert.Contains("BN4;", App.Received())
+    End Sub
 End Class
