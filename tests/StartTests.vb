@@ -80,7 +80,10 @@ Public Class StartTests
 
     <Fact>
     Public Sub AboutWindowShowsTheProgramVersion()
+        ' ProductVersion is the entry assembly's, here the runner's; the program's own is its
+        ' informational version, with no source revision appended.
         Assert.Equal("Version " & Application.ProductVersion, Loaded(Of Form3)("Label2"))
+        Assert.Equal("2.0.1.3", FileVersionInfo.GetVersionInfo(GetType(Form1).Assembly.Location).ProductVersion)
     End Sub
 
     ''' <summary>The text of a control of one of the program's windows, once that window has loaded.</summary>
