@@ -184,6 +184,15 @@ Public Module App
         Loop
     End Sub
 
+    ''' <summary>A copy, made on the program's thread, of an image the program holds.</summary>
+    Public Function Copy(ByVal f As Func(Of Image)) As Bitmap
+        Return UI(Function() New Bitmap(f()))
+    End Function
+
+    Public Function Differ(ByVal a As Bitmap, ByVal b As Bitmap) As Boolean
+        Return Drawn(a, b) + Drawn(b, a) > 0
+    End Function
+
     ''' <summary>Pixels of bmp that are neither transparent nor the colour of background.</summary>
     Public Function Drawn(ByVal bmp As Image, Optional ByVal background As Bitmap = Nothing) As Integer
         Dim b As New Bitmap(bmp)

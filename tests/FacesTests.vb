@@ -6,14 +6,6 @@ Public Class FacesTests
         App.Ensure()
     End Sub
 
-    Private Shared Function Copy(ByVal f As Func(Of Image)) As Bitmap
-        Return App.UI(Function() New Bitmap(f()))
-    End Function
-
-    Private Shared Function Differ(ByVal a As Bitmap, ByVal b As Bitmap) As Boolean
-        Return App.Drawn(a, b) + App.Drawn(b, a) > 0
-    End Function
-
     <Fact>
     Public Sub DialShowsBandLabelsAndReadoutsThatFollowTheTuning()
         Dim labels As Bitmap() = Enumerable.Range(0, 4).Select(Function(i) Copy(Function() Form.vpbTxt(i).BackgroundImage)).ToArray()

@@ -27,10 +27,9 @@ Public Class JobsTests
         App.Tune(125)
         App.Press("pbBandA")
         App.Tune(125)
-        Dim before As Bitmap = App.UI(Function() New Bitmap(Form.bmpFr))
+        Dim before As Bitmap = App.Copy(Function() Form.bmpFr)
         App.Press("pbBandC")
-        Dim after As Bitmap = App.UI(Function() New Bitmap(Form.bmpFr))
-        Assert.True(App.Drawn(before, after) + App.Drawn(after, before) > 0)
+        Assert.True(App.Differ(before, App.Copy(Function() Form.bmpFr)))
     End Sub
 
     <Fact>
