@@ -413,7 +413,7 @@ Public Class CAT
             ' With the check off, records the command and the band, then turns the check back on
             ' for the next call.
             ultCmd = sCmd
-            curBand = Form1.state.cur_iBand
+            curBand = If(Form1.state Is Nothing, -1, Form1.state.cur_iBand)
             verifyLastCmd = True
         End If
 

@@ -7,6 +7,12 @@ Public Class C_Panel
 
     Private Shared fntMHz As Font = New Font("Arial Narrow", 11, FontStyle.Bold, GraphicsUnit.World)
     Private Shared fntONAIR As Font = New Font("Arial", 124, FontStyle.Bold, GraphicsUnit.World)
+    ' Each read of a My.Resources bitmap makes a new Bitmap, so the dial's art is read once.
+    Private Shared bmpMapaMundi As Bitmap = My.Resources.MapaMundi
+    Private Shared bmpScale As Bitmap = My.Resources.Scale2_20100319
+    Private Shared bmpAguja As Bitmap = My.Resources.Aguja
+    Private Shared bmpBandON As Bitmap = My.Resources.BandON
+    Private Shared bmpCristal As Bitmap = My.Resources.cristal_dial
 
     Private redPen2 As New Pen(Color.Red, 2)
 
@@ -28,7 +34,7 @@ Public Class C_Panel
     End Sub
 
     Protected Overrides Sub OnPaintBackground(ByVal e As PaintEventArgs)
-        e.Graphics.DrawImage(My.Resources.MapaMundi, New Point(0, 0))
+        e.Graphics.DrawImage(bmpMapaMundi, New Point(0, 0))
     End Sub
 
     Private Sub C_Panel_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
@@ -45,7 +51,7 @@ Public Class C_Panel
         Try
 
             Dim aguja As Single = Form1.getPosFromCVal(frm.state.curState.CVal, -1)
-            Dim srcRect As New Rectangle(0, 0, My.Resources.Scale2_20100319.Width, My.Resources.Scale2_20100319.Height)
+            Dim srcRect As New Rectangle(0, 0, bmpScale.Width, bmpScale.Height)
             Dim dstRect As New Rectangle(83, 5, srcRect.Width, srcRect.Height)
 
             Dim cant As Integer = 0
@@ -54,7 +60,7 @@ Public Class C_Panel
             Dim pos, posVPB, height, banda_height As Integer
 
 
-            e.Graphics.DrawImage(My.Resources.Scale2_20100319, dstRect, srcRect, GraphicsUnit.Pixel)
+            e.Graphics.DrawImage(bmpScale, dstRect, srcRect, GraphicsUnit.Pixel)
             cant = 0
             While cant <= frm.vpbTxt.Length - 1
                 e.Graphics.DrawImage(frm.vpbTxt(cant).BackgroundImage, New Point(frm.vpbTxt(cant).Location.X + 13, frm.vpbTxt(cant).Location.Y + 4))
@@ -97,12 +103,12 @@ Public Class C_Panel
             Next
 
             'Pintar aguja
-            e.Graphics.DrawImage(My.Resources.Aguja, aguja, 8)
-            posVPB = My.Resources.cristal_dial.Height - 22
+            e.Graphics.DrawImage(bmpAguja, aguja, 8)
+            posVPB = bmpCristal.Height - 22
             ' Band 6 shows BandON at x 158. Other non-zero bands show bmpFr at 292 and bmpC at
             ' 391, clear of the frequency text. Band 0 shows neither.
             If frm.state.cur_iBand = 6 Then
-                e.Graphics.DrawImage(My.Resources.BandON, New Point(32 * 4 + 30, posVPB + 4))
+                e.Graphics.DrawImage(bmpBandON, New Point(32 * 4 + 30, posVPB + 4))
             ElseIf frm.state.cur_iBand <> 0 Then
                 If Not frm.bmpFr Is Nothing Then
                     e.Graphics.DrawImage(frm.bmpFr, (9 + 2) * (32 + 1) - 2 - 64 - 5, posVPB)
@@ -120,7 +126,7 @@ Public Class C_Panel
             End If
 
             ' Drawn last so the dial glass overlays the scale, labels, needle and banner.
-            e.Graphics.DrawImage(My.Resources.cristal_dial, New Point(0, 0))
+            e.Graphics.DrawImage(bmpCristal, New Point(0, 0))
         Catch ex As Exception
             ' Any exception ends this paint pass silently, leaving later layers undrawn.
             Dim any As String = ex.ToString

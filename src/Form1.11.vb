@@ -134,6 +134,7 @@ Partial Public Class Form1
         If Addr1 <> "" Then bConsultaIndividual = True
         Dim cn1 As Object
         cn1 = openConn()
+        If cn1 Is Nothing Then Return False
 
         Dim reader As OleDbDataReader
         Dim cm1 As New OleDbCommand
@@ -299,7 +300,7 @@ Public Class estado
             Next
 
         Catch err As Exception
-
+            dlg_Log.logfile(err, "")
         End Try
     End Sub
 
@@ -311,7 +312,7 @@ Public Class estado
         Set(value As Form1)
             frm1 = value
 
-            If cat1 IsNot Nothing AndAlso frm1.conectar(False, True) Then cat1.CP(Form1.tblIniFin(frm.state.cur_iBand)(0))
+            If cat1 IsNot Nothing AndAlso frm1.conectar(False, True) Then cat1.CP(Form1.tblIniFin(frm.state.cur_iBand - 1)(0))
         End Set
     End Property
 

@@ -75,9 +75,9 @@ Partial Public Class Form1
                     fs = New System.IO.FileStream(Filename, IO.FileMode.Open)
                     sr = New System.IO.StreamReader(fs)
                     action = sr.ReadToEnd
-                    state.parseAllMemories(action)
                     sr.Close()
                     fs.Close()
+                    state.parseAllMemories(action)
                 End If
             Catch ex As Exception
                 dlg_Log.logfile(ex, "")

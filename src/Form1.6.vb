@@ -386,7 +386,11 @@ Partial Public Class Form1
 
         'msg
         Dim result As DialogResult = MsgBox("Write calibration tables?", MsgBoxStyle.Question + MsgBoxStyle.YesNo)
-        If result <> DialogResult.Yes Then Exit Sub
+        If result <> DialogResult.Yes Then
+            enUsoBtn = False
+            tmr1Start()
+            Exit Sub
+        End If
         Const LINEAS_MAX = 90
 
         Dim r As Tablas = New Tablas(Me, LINEAS_MAX)
@@ -428,6 +432,8 @@ Partial Public Class Form1
             End If
 
         Catch ex As Exception
+            logfile(ex, "")
+            Me.Cursor = System.Windows.Forms.Cursors.Default
             RS232.bErr(21) = True
             desconectarDummy2()
             bError = True
@@ -737,7 +743,7 @@ Partial Public Class Form1
             If vpbStep(i).Name = DirectCast(sender, PictureBox).Name Then Exit For
         Next
 
-        Dim f As New Font("Arial", 10, FontStyle.Bold)
+        Static f As New Font("Arial", 10, FontStyle.Bold)
         If i = vPaso.Length - 1 Then
 
             e.Graphics.DrawString("x" & vPaso(i).ToString, f, Brushes.White, New Point(2, 7))
@@ -753,7 +759,7 @@ Partial Public Class Form1
         ' in a digit throws here.
         Dim i As Integer = Integer.Parse(Strings.Right(p.Name, 1))
 
-        Dim f As New Font("Arial", 10, FontStyle.Bold)
+        Static f As New Font("Arial", 10, FontStyle.Bold)
         e.Graphics.DrawString(i.ToString, f, Brushes.White, New Point(3, -2))
 
     End Sub

@@ -347,9 +347,9 @@ Partial Public Class Form1
                 If e.Modifiers = Keys.Shift OrElse e.Modifiers = Keys.LShiftKey Then
                     If curTab > 0 Then
                         curTab -= 1
-                        ' Backward, positions 8 to 14 are pulled down to 7, and from 0 it wraps to
-                        ' the last memory box.
-                        If curTab > 0 + 7 AndAlso curTab < offset Then curTab = 7
+                        ' Backward, positions 8 to 14 are pulled down to 6, as forward skips 7, and
+                        ' from 0 it wraps to the last memory box.
+                        If curTab > 0 + 7 AndAlso curTab < offset Then curTab = 6
                     Else
                         curTab = offset + vtbTxtMem.Length - 1
                     End If

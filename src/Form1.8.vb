@@ -349,6 +349,8 @@ Partial Public Class Form1
 
     Public Sub dspAll()
         Static bRW As Boolean = False
+        ' Set once this call runs a redraw of its own on the form's thread.
+        Dim bOwnRW As Boolean = False
 
         Try
             ' Calls from a non-UI thread are marshalled with Invoke, which waits until the redraw
@@ -361,6 +363,7 @@ Partial Public Class Form1
                 ' below, returns without drawing.
                 If bRW Then Exit Sub
                 bRW = True
+                bOwnRW = True
 
                 If Not bStopPaso_x_1 Then
                     ' Suspend the motion of the application during the UpDate.
@@ -390,11 +393,14 @@ Partial Public Class Form1
         Catch ex As Exception
             dlg_Log.logfile(ex, "")
         Finally
-            ' The form is forced back to the background bitmap's size after every call, also on
-            ' error.
-            Me.Width = My.Resources.Background.Width
-            Me.Height = My.Resources.Background.Height
-            bRW = False
+            ' The form is forced back to the background bitmap's size after every redraw, also on
+            ' error. Only the call that ran the redraw does it and clears bRW: not the calling
+            ' thread of an Invoke, nor a call that found a redraw in progress.
+            If bOwnRW Then
+                Me.Width = My.Resources.Background.Width
+                Me.Height = My.Resources.Background.Height
+                bRW = False
+            End If
         End Try
     End Sub
 
@@ -702,7 +708,7 @@ l9:
         Static bAlreadyRunning As Boolean = True
         If bMinimize.Ticks > 0 Then
             Dim td As New TimeSpan(Now.Ticks - bMinimize.Ticks)
-            If bMinimize.TotalMilliseconds > 500 Then
+            If td.TotalMilliseconds > 500 Then
                 If Not bAlreadyRunning Then
                     Me.WindowState = FormWindowState.Minimized
                     Me.FormBorderStyle = Windows.Forms.FormBorderStyle.FixedDialog

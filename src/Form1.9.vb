@@ -208,6 +208,8 @@ Partial Public Class Form1
                     Me.Form1_KeyDown(sender, k)
             End Select
         Catch ex As Exception
+            dlg_Log.logfile(ex, "")
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -245,14 +247,15 @@ Partial Public Class Form1
                 If MsgBox("Don't stop the process, wait untill finished !! Continue?", MsgBoxStyle.OkCancel + MsgBoxStyle.Exclamation, "Warning!") <> MsgBoxResult.Ok Then Return
                 Dim c As estado = state
                 ' state is cleared while the update runs, and the original is kept in c. The
-                ' handshake therefore uses c.cat1, and c is put back on both the success and the
-                ' failure paths.
+                ' handshake therefore uses c.cat1, and c is put back on the success and the failure
+                ' paths, and when the device cannot be found.
                 state = Nothing
                 enUsoBtn = False
                 Timer1.Stop()
 
                 If Not conectar(True, False) OrElse Not bIsConnected Then
                     MessageBox.Show("Couldn't find the device")
+                    state = c
                     Return
                 End If
 

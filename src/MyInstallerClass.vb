@@ -36,10 +36,11 @@ Public Class MyInstallerClass
 			' Process.Start does not wait, so Install returns while DPInst may still be running.
 			System.Diagnostics.Process.Start(path, " /F /LM /el")
 		Catch ex As Exception
-			' Every error, including a missing DPInst.exe, is only shown here. Nothing is
-			' rethrown, so setup carries on.
+			' Every error, including a missing DPInst.exe, is shown here and then rethrown, so
+			' setup does not report success without the driver.
 			messageboxshow(ex.ToString & vbCrLf & nomWin & vbCrLf & nomDrv & vbCrLf & path _
 						  & vbCrLf & nomWin)
+			Throw
 		End Try
 
 	End Sub

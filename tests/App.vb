@@ -128,6 +128,17 @@ Public Module App
         Return CType(GetType(Form1).GetProperty(name, all).GetValue(Form), T)
     End Function
 
+    ''' <summary>Gives the message box that the program shows next the answer a, as a user would.</summary>
+    Public Sub Answer(ByVal a As DialogResult)
+        Dim box As Form = Nothing
+        WaitFor(Function()
+                    box = UI(Function() Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(b) b.Modal))
+                    Return box IsNot Nothing
+                End Function, "no message box came")
+        UI(Sub() box.DialogResult = a)
+        WaitFor(Function() UI(Function() Not Application.OpenForms.Cast(Of Form).Contains(box)), "the message box stayed")
+    End Sub
+
     Public Sub Key(ByVal k As Keys)
         Run("Form1_KeyDown", Form, New KeyEventArgs(k))
     End Sub

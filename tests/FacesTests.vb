@@ -21,6 +21,15 @@ Public Class FacesTests
         App.Tune(200)
         Assert.True(Differ(fr, Copy(Function() Form.bmpFr)))
         Assert.True(Differ(c, Copy(Function() Form.bmpC)))
+
+        ' A redraw asked for from another thread touches the window on its own thread only.
+        Dim check As Boolean = Control.CheckForIllegalCrossThreadCalls
+        Control.CheckForIllegalCrossThreadCalls = True
+        Try
+            Form.dspAll()
+        Finally
+            Control.CheckForIllegalCrossThreadCalls = check
+        End Try
     End Sub
 
     <Fact>

@@ -18,6 +18,11 @@ Public Class JobsTests
         ' The dial's range is table C's: its first capacity at the scale's start.
         Assert.Equal(Form.scaleIni, App.UI(Function() Form.getPosFromCVal(CInt(Form1.tblFr(2)(0)(0)))))
         Assert.Equal(Form1.tblFr(2)(0)(0) - Form1.tblFr(2)(23)(0), CDec(Form1.tblIniFin(2)(3)))
+        ' The state, handed the window again on the last band, tunes the unit to that band's top.
+        App.Press("pbBandE")
+        App.ClearPrinted()
+        App.UI(Sub() Form.state.frm = Form)
+        Assert.Equal({"CP" & Form1.tblIniFin(4)(0) & ";"}, App.Received())
     End Sub
 
     <Fact>
@@ -104,6 +109,13 @@ Public Class JobsTests
 
     <Fact>
     Public Sub WritingTablesSendsThemInTheUnitsByteProtocolAndReadsThemBack()
+        ' Answering No to the question writes nothing and leaves the poll and the buttons working.
+        Dim asked As IAsyncResult = Form.BeginInvoke(New Action(AddressOf Form.grabarTablas))
+        App.Answer(DialogResult.No)
+        Form.EndInvoke(asked)
+        Assert.True(App.UI(Function() App.Field(Of Timer)("Timer1").Enabled))
+        Assert.False(Form1.enUsoBtn)
+
         Dim tables As New Tablas(Form, 90)
         Dim nErr As Integer
         Assert.True(App.UI(Function() tables.grabar(nErr)))
@@ -131,6 +143,21 @@ Public Class JobsTests
         Assert.Equal("PRG address 5A00", App.Received()(1))
         App.UI(Function() Form1.rs.Write(New Byte() {12}))
         App.WaitPrinted("PRG end")
+    End Sub
+
+    <Fact>
+    Public Sub FirmwareUpdateWithoutTheUnitPutsTheBandStateBack()
+        ' The device cannot be found: the band state is put back.
+        App.Unplug()
+        App.WaitFor(Function() Not Form1.bIsConnected, "the program stayed connected")
+        App.Run("fillRows", New Integer() {&H1240}, New Integer() {0}, New Integer() {0}, True)
+        Dim update As IAsyncResult = Form.BeginInvoke(New Action(AddressOf Form.reprogram))
+        App.Answer(DialogResult.Yes)
+        App.Answer(DialogResult.OK)
+        App.Answer(DialogResult.OK)
+        App.Answer(DialogResult.OK)
+        Form.EndInvoke(update)
+        Assert.NotNull(App.UI(Function() Form.state))
     End Sub
 
     <Fact>

@@ -15,6 +15,18 @@ Public Class LinkTests
                End Sub)
         Assert.Equal({"BN4;", "CP077;", "FA00007100000;"}, App.UI(Function() New String() {Form.state.cat1.BN(), Form.state.cat1.CP(), Form.state.cat1.FA()}))
         Assert.Equal({"BN4;", "CP077;", "FA00007100000;", "BN;", "CP;", "FA;"}, App.Received())
+        ' The poll goes out while the window has no state yet.
+        Dim state As estado = App.UI(Function() Form.state)
+        App.ClearPrinted()
+        App.UI(Sub()
+                   Form.state = Nothing
+                   Try
+                       state.cat1.xrj()
+                   Finally
+                       Form.state = state
+                   End Try
+               End Sub)
+        Assert.Equal({"XR;"}, App.Received())
     End Sub
 
     <Fact>
