@@ -54,9 +54,8 @@ Public Class C_Cliente_TCP_UDP
             Try
                 ret.tcpcli = client
 
-                ' The connection uses a literal IP parsed from nomServidor. A host name throws
-                ' here and is reported through the outer Catch.
-                Dim serverAdd As System.Net.IPAddress = System.Net.IPAddress.Parse(nomServidor)
+                ' The connection uses the first (IPv4) address of the resolved host entry.
+                Dim serverAdd As System.Net.IPAddress = hostserver.AddressList(0)
                 Dim ar As IAsyncResult
                 ar = client.BeginConnect(serverAdd, portCliTCP, Nothing, Nothing)
                 Dim wh As System.Threading.WaitHandle = ar.AsyncWaitHandle
@@ -69,6 +68,8 @@ Public Class C_Cliente_TCP_UDP
                 Throw ex
             End Try
             Dim stream As NetworkStream = client.GetStream
+            ' A read waits at most one second, the limit of the loop below, for a server that never answers.
+            stream.ReadTimeout = 1000
 
 
             If stream.CanWrite Then
@@ -103,6 +104,7 @@ Public Class C_Cliente_TCP_UDP
             ret.ex = New Exception("Couldn't connect to host." & vbCrLf & ex.ToString)
             dlg_Log.logfile(ret.ex, "")
             ret.ex = ex
+            If ret.tcpcli IsNot Nothing Then ret.tcpcli.Close()
             Throw New Exception(ret.ex.Message)
         Finally
         End Try

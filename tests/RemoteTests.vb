@@ -10,11 +10,15 @@ Public Class RemoteTests
         App.Ensure()
     End Sub
 
-    Private Shared Function Send(ByVal cmd As String) As String
-        Dim c As New C_Cliente_TCP_UDP(New C_Cliente_TCP_UDP.cliNew With {.nomServidor = "127.0.0.1", .portNum = 51001, .tipoCliente = enumTipoTcpUdp.TCP})
+    Private Shared Function Send(ByVal cmd As String, Optional ByVal host As String = "127.0.0.1", Optional ByVal port As Integer = 51001) As String
+        Dim c As New C_Cliente_TCP_UDP(New C_Cliente_TCP_UDP.cliNew With {.nomServidor = host, .portNum = port, .tipoCliente = enumTipoTcpUdp.TCP})
         Dim r As New C_ret_TCP_UDP With {.strDato = cmd}
         c.TCPSend(r)
         Return r.sRet
+    End Function
+
+    Private Shared Function PortOf(ByVal l As TcpListener) As Integer
+        Return CType(l.LocalEndpoint, IPEndPoint).Port
     End Function
 
     <Fact>
@@ -53,7 +57,7 @@ Public Class RemoteTests
         App.Run("ToolStripMenuItem_Click", App.Field(Of ToolStripMenuItem)("mnClient"), EventArgs.Empty)
         Try
             Assert.True(Form1.bCli)
-            App.UI(Sub() Form.cli.Controls("txtPort").Text = CType(listener.LocalEndpoint, IPEndPoint).Port.ToString())
+            App.UI(Sub() Form.cli.Controls("txtPort").Text = PortOf(listener).ToString())
             App.UI(Sub() Form.state.cat1.BN(2))
             Assert.Equal("CP123;", App.UI(Function() Form.state.cat1.CP()))
             Assert.True(server.Wait(5000))
@@ -71,5 +75,35 @@ Public Class RemoteTests
         End Try
         Assert.False(Form1.bCli)
         Assert.Null(Form.cli)
+    End Sub
+
+    <Fact>
+    Public Sub ClientReachesAServerGivenByName()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Task.Run(Sub()
+                     Using c As TcpClient = listener.AcceptTcpClient(), s As NetworkStream = c.GetStream()
+                         Dim b(63) As Byte
+                         s.Read(b, 0, b.Length)
+                         s.Write(Encoding.ASCII.GetBytes("CP123;"), 0, 6)
+                     End Using
+                 End Sub)
+        Try
+            Assert.Equal("CP123;", Send("CP;", "localhost", PortOf(listener)))
+        Finally
+            listener.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ClientGivesUpOnAServerThatNeverAnswers()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim sending As Task = Task.Run(Function() Send("CP;", "127.0.0.1", PortOf(listener)))
+        Using c As TcpClient = listener.AcceptTcpClient()
+            ' An error within a few seconds, not a hang.
+            Assert.Throws(Of AggregateException)(Sub() sending.Wait(5000))
+        End Using
+        listener.Stop()
     End Sub
 End Class
