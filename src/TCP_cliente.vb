@@ -123,13 +123,13 @@ Public Class C_Cliente_TCP_UDP
 
     Public Function UDPSend(ByVal nomServidor As String, ByVal strDato As String) As C_ret_TCP_UDP
         Dim ret As New C_ret_TCP_UDP
+        Dim udpCli As UdpClient = Nothing
 
         Try
 
             Dim LocalIpAddress As String
             LocalIpAddress = System.Net.Dns.Resolve(System.Net.Dns.GetHostName).AddressList(0).ToString
-            Dim udpCli As UdpClient
-            udpCli = New UdpClient(LocalIpAddress, 2)
+            udpCli = New UdpClient(ANYPORT)
 
             Dim sendBytes As Byte() = New Byte(255) {}
             sendBytes = System.Text.Encoding.ASCII.GetBytes(strDato)
@@ -138,11 +138,12 @@ Public Class C_Cliente_TCP_UDP
             Dim Server As System.Net.IPHostEntry = System.Net.Dns.GetHostByName(nomServidor)
             Dim serverEndPoint As System.Net.IPEndPoint = New System.Net.IPEndPoint(Server.AddressList(0), portCliUDP)
             Dim enviados As Integer
-            enviados = udpCli.Send(sendBytes, sendBytes.Length)     'Send the message
+            enviados = udpCli.Send(sendBytes, sendBytes.Length, serverEndPoint)     'Send the message
 
             Dim myReadBuffer() As Byte = New [Byte](511) {}
 
-            ' No receive timeout is set here, so this blocks until a datagram arrives.
+            ' Waits one second for the reply, as TCPSend does.
+            udpCli.Client.ReceiveTimeout = 1000
             myReadBuffer = udpCli.Receive(serverEndPoint)
 
             ret.sRet = System.Text.Encoding.ASCII.GetString(myReadBuffer)
@@ -153,6 +154,7 @@ Public Class C_Cliente_TCP_UDP
             RaiseEvent err(ex, "")
             ' Errors are returned in ret.ex rather than thrown.
             ret.ex = ex
+            If udpCli IsNot Nothing Then udpCli.Close()
         End Try
         Return ret
     End Function

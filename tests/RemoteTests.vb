@@ -21,6 +21,12 @@ Public Class RemoteTests
         Return CType(l.LocalEndpoint, IPEndPoint).Port
     End Function
 
+    ''' <summary>UDPSend to a peer on loopback, played here.</summary>
+    Private Shared Function SendUdp(ByVal peer As UdpClient) As Task(Of C_ret_TCP_UDP)
+        Dim c As New C_Cliente_TCP_UDP(New C_Cliente_TCP_UDP.cliNew With {.portNum = CType(peer.Client.LocalEndPoint, IPEndPoint).Port, .tipoCliente = enumTipoTcpUdp.UDP})
+        Return Task.Run(Function() c.UDPSend("127.0.0.1", "CP;"))
+    End Function
+
     <Fact>
     Public Sub ServerHasItsUnitCarryOutRemoteCommandsAndAnswers()
         App.Run("ToolStripMenuItem_Click", App.Field(Of ToolStripMenuItem)("mnServer"), EventArgs.Empty)
@@ -105,5 +111,26 @@ Public Class RemoteTests
             Assert.Throws(Of AggregateException)(Sub() sending.Wait(5000))
         End Using
         listener.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub UdpSendGoesToTheServerAndReturnsItsReply()
+        Using peer As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            peer.Client.ReceiveTimeout = 5000
+            Dim sending As Task(Of C_ret_TCP_UDP) = SendUdp(peer)
+            Dim from As IPEndPoint = Nothing
+            Assert.Equal("CP;", Encoding.ASCII.GetString(peer.Receive(from)))
+            peer.Send(Encoding.ASCII.GetBytes("CP123;"), 6, from)
+            Assert.Equal("CP123;", sending.Result.sRet)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UdpSendGivesUpWhenNoReplyComes()
+        Using peer As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            Dim sending As Task(Of C_ret_TCP_UDP) = SendUdp(peer)
+            Assert.True(sending.Wait(5000))
+            Assert.NotNull(sending.Result.ex)
+        End Using
     End Sub
 End Class
