@@ -54,9 +54,8 @@ Public Class C_Cliente_TCP_UDP
             Try
                 ret.tcpcli = client
 
-                ' The connection uses a literal IP parsed from nomServidor. A host name throws
-                ' here and is reported through the outer Catch.
-                Dim serverAdd As System.Net.IPAddress = System.Net.IPAddress.Parse(nomServidor)
+                ' The connection uses the first (IPv4) address of the resolved host entry.
+                Dim serverAdd As System.Net.IPAddress = hostserver.AddressList(0)
                 Dim ar As IAsyncResult
                 ar = client.BeginConnect(serverAdd, portCliTCP, Nothing, Nothing)
                 Dim wh As System.Threading.WaitHandle = ar.AsyncWaitHandle
@@ -69,6 +68,8 @@ Public Class C_Cliente_TCP_UDP
                 Throw ex
             End Try
             Dim stream As NetworkStream = client.GetStream
+            ' A read waits at most one second, the limit of the loop below, for a server that never answers.
+            stream.ReadTimeout = 1000
 
 
             If stream.CanWrite Then
@@ -103,6 +104,7 @@ Public Class C_Cliente_TCP_UDP
             ret.ex = New Exception("Couldn't connect to host." & vbCrLf & ex.ToString)
             dlg_Log.logfile(ret.ex, "")
             ret.ex = ex
+            If ret.tcpcli IsNot Nothing Then ret.tcpcli.Close()
             Throw New Exception(ret.ex.Message)
         Finally
         End Try
@@ -121,13 +123,13 @@ Public Class C_Cliente_TCP_UDP
 
     Public Function UDPSend(ByVal nomServidor As String, ByVal strDato As String) As C_ret_TCP_UDP
         Dim ret As New C_ret_TCP_UDP
+        Dim udpCli As UdpClient = Nothing
 
         Try
 
             Dim LocalIpAddress As String
             LocalIpAddress = System.Net.Dns.Resolve(System.Net.Dns.GetHostName).AddressList(0).ToString
-            Dim udpCli As UdpClient
-            udpCli = New UdpClient(LocalIpAddress, 2)
+            udpCli = New UdpClient(ANYPORT)
 
             Dim sendBytes As Byte() = New Byte(255) {}
             sendBytes = System.Text.Encoding.ASCII.GetBytes(strDato)
@@ -136,11 +138,12 @@ Public Class C_Cliente_TCP_UDP
             Dim Server As System.Net.IPHostEntry = System.Net.Dns.GetHostByName(nomServidor)
             Dim serverEndPoint As System.Net.IPEndPoint = New System.Net.IPEndPoint(Server.AddressList(0), portCliUDP)
             Dim enviados As Integer
-            enviados = udpCli.Send(sendBytes, sendBytes.Length)     'Send the message
+            enviados = udpCli.Send(sendBytes, sendBytes.Length, serverEndPoint)     'Send the message
 
             Dim myReadBuffer() As Byte = New [Byte](511) {}
 
-            ' No receive timeout is set here, so this blocks until a datagram arrives.
+            ' Waits one second for the reply, as TCPSend does.
+            udpCli.Client.ReceiveTimeout = 1000
             myReadBuffer = udpCli.Receive(serverEndPoint)
 
             ret.sRet = System.Text.Encoding.ASCII.GetString(myReadBuffer)
@@ -151,6 +154,7 @@ Public Class C_Cliente_TCP_UDP
             RaiseEvent err(ex, "")
             ' Errors are returned in ret.ex rather than thrown.
             ret.ex = ex
+            If udpCli IsNot Nothing Then udpCli.Close()
         End Try
         Return ret
     End Function
