@@ -53,10 +53,11 @@ Public Class RS232
                         ' The \\.\ prefix is the Win32 device path form, which COM ports above
                         ' COM9 require.
                         If xj.Open("\\.\" & ll(i), inBuf, outBuf) Then
-
+                            Return True
                         End If
+                    Else
+                        Return True
                     End If
-                    Return True
                 Catch ex As Exception : dlg_Log.logfile(ex, "") : Continue For
                 End Try
             Next i
