@@ -4,7 +4,8 @@ Imports System.Globalization
 
 ''' <summary>
 ''' Loads the per-band tables named in nomFiles, writes them to the unit over rs, then reads every
-''' word back. Table index i maps to file nomFiles(i) and to address high byte initialPosPIC + i.
+''' word back and compares it with what was sent. Table index i maps to file nomFiles(i) and to
+''' address high byte initialPosPIC + i.
 ''' </summary>
 Public Class Tablas
 
@@ -377,6 +378,10 @@ Public Class Tablas
 					Dim b1 = bRec(0) * &H100 + bRec(1)
 					If grabaWoVerify Then
 						Trace.Write(b1.ToString & vbCrLf)
+					End If
+					If b0 <> C(i)(e - 1) OrElse b1 <> Fr(i)(e - 1) Then
+						nErr = 20
+						Return (False)
 					End If
 
 					If initialPos(2) + 2 < 256 Then

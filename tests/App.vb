@@ -72,6 +72,12 @@ Public Module App
         WaitPrinted(If(transmit, "PTT1", "PTT0"))
     End Sub
 
+    ''' <summary>The line spoil: the unit stores the next table load with its first byte wrong.</summary>
+    Public Sub SpoilNextLoad()
+        unit.StandardInput.WriteLine("spoil")
+        WaitPrinted("spoil")
+    End Sub
+
     ''' <summary>From the repository's root, as the README starts it: the tables are in src/.</summary>
     Public Sub StartProgram()
         Directory.SetCurrentDirectory(Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(ProgramCollection).Assembly.Location), "..", "..", "..", "..")))

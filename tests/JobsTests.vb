@@ -115,6 +115,14 @@ Public Class JobsTests
         Assert.Equal(640, App.Received().Count(Function(l) l.StartsWith("PRG read")))
         Assert.Equal("PRG end", App.Received().Last())
 
+        ' A unit that stores a word wrong: the read-back finds it and the write fails.
+        App.SpoilNextLoad()
+        App.ClearPrinted()
+        Assert.False(App.UI(Function() tables.grabar(nErr)))
+        Assert.Equal(20, nErr)
+        App.UI(Function() Form1.rs.Write(New Byte() {12}))
+        App.WaitPrinted("PRG end")
+
         ' A unit left in the middle of a load by an earlier write answers 33 where 2 is due:
         ' the program stops and writes nothing more.
         Dim stuck As New List(Of Byte)(Text.Encoding.ASCII.GetBytes("PRG;"))

@@ -3,12 +3,14 @@
 '     mono Unit.exe /tmp/tinycat/COM1
 ' The program opens that path (TINYCAT_PORT). The link exists while the stand-in runs: stopping
 ' it unplugs the unit, starting it again plugs it back. A line 1 on standard input switches PTT to
-' transmit, a line 0 back to receive. Each command received is printed.
+' transmit, a line 0 back to receive; a line spoil makes it store the next table load with its
+' first byte wrong. Each command received is printed.
 Module Unit
     Private band As Integer
     Private cap As Integer
     Private freq As Long
     Private ptt As Integer
+    Private spoil As Boolean
     Private ReadOnly mem(65535) As Byte
     Private fromLink As Stream
     Private toLink As Stream
@@ -31,6 +33,9 @@ Module Unit
             If Trim(line) = "1" OrElse Trim(line) = "0" Then
                 ptt = CInt(Trim(line))
                 Console.WriteLine("PTT" & ptt)
+            ElseIf Trim(line) = "spoil" Then
+                spoil = True
+                Console.WriteLine("spoil")
             End If
         Loop
         t.Join()
@@ -114,6 +119,7 @@ Module Unit
                     data.AppendFormat(" {0:X2}", mem((addr + i) And &HFFFF))
                 Next
                 Console.WriteLine(String.Format("PRG load {0:X4}:{1}", addr, data))
+                If spoil Then mem(addr) = CByte(mem(addr) Xor 1) : spoil = False
                 send(CByte(33))
             ElseIf c = 1 Then
                 Console.WriteLine(String.Format("PRG read {0:X4}", addr))
