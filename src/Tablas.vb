@@ -43,6 +43,7 @@ Public Class Tablas
 			Dim fstr As New FileStream(Form1.getNomPath(nom), FileMode.Open, FileAccess.Read)
 			Dim sr As New StreamReader(fstr)
 			Dim Str As String = sr.ReadToEnd
+			sr.Close()
 			Dim cols() As String = Split(Str, vbCrLf)
 			Dim cols2() As String
 
@@ -71,13 +72,8 @@ Public Class Tablas
 						' and is floored to 14250. Values of 65.536 or more cannot fit a UShort,
 						' so the Catch reports that file and line.
 						If Double.TryParse(cols2(1), NumberStyles.AllowDecimalPoint, us, f) Then
-							f *= 1000
-							f = Math.Floor(f)
-							C(numFile)(i) = cval
-							Fr(numFile)(i) = CUShort(f)
-							i += 1
-							' Once 64 lines are stored, No aborts the whole load and Yes keeps the
-							' first 64.
+							' A valid line after 64 are stored asks: No aborts the whole load and Yes
+							' keeps the first 64.
 							If i > maxNLn - 1 Then
 								Dim ret = MsgBox(String.Format("More than " & maxNLn.ToString & " lines (maximum allowed) in File={0}. " & vbCrLf & "Further lines will be ignored. Continue?", nom, nline), CType(MsgBoxStyle.Exclamation + MsgBoxStyle.YesNo, MsgBoxStyle))
 								If ret = vbNo Then
@@ -85,6 +81,11 @@ Public Class Tablas
 								End If
 								Exit For
 							End If
+							f *= 1000
+							f = Math.Floor(f)
+							C(numFile)(i) = cval
+							Fr(numFile)(i) = CUShort(f)
+							i += 1
 							Continue For
 						End If
 					End If
@@ -167,8 +168,7 @@ Public Class Tablas
 				initialPos = {0, initialPosPIC + i, 0}
 
 				rs.Write(initialPos)
-				rs.Read(en, False)
-				If en(0) <> 2 Then
+				If rs.Read(en, False) = 0 OrElse en(0) <> 2 Then
 					nErr = 3
 					If grabaWoVerify Then
 						Trace.WriteLine("error")
@@ -232,6 +232,7 @@ Public Class Tablas
 							End If
 							dlg_Log.logfile(Nothing, String.Format("Wr.tables (7). nTabla={0} i={1}", i, j))
 							If (rs.Read(en, False) = 0) Then
+								nErr = 21
 								Return False
 							End If
 							If en(0) <> 2 Then
@@ -294,6 +295,7 @@ Public Class Tablas
 								Return (False)
 							End If
 							If (rs.Read(en, False) = 0) = True Then
+								nErr = 22
 								Return False
 							End If
 							If en(0) <> 2 Then
@@ -400,6 +402,7 @@ Public Class Tablas
 			' Sent only after a complete read-back pass.
 			If rs.Write(New Byte() {&HC}) = 0 Then
 				Form1.bError = True
+				nErr = 23
 
 				Return (False)
 			End If
