@@ -7,7 +7,7 @@ Imports System.Runtime.InteropServices
 Public Class RS232
     Public Shared bErr1 As Boolean = False
     ''' <summary>
-    ''' Shared error latch: once True, Read, both Write overloads and close skip the port. n only
+    ''' Shared error latch: once True, Read and both Write overloads skip the port. n only
     ''' tags the log line with the call site, and only setting True is logged.
     ''' </summary>
     Public Shared Property bErr(Optional ByVal n As Integer = -1) As Boolean
@@ -94,6 +94,7 @@ Public Class RS232
                 End If
             End If
         Catch ex As Exception
+            If gch.IsAllocated Then gch.Free()
             If Not bIsPTT Then
                 bErr(4) = True
                 Form1.desconectarDummy2()
@@ -157,12 +158,11 @@ Public Class RS232
 
 
     ''' <summary>
-    ''' Once bErr is set this does nothing, so Timer1 keeps running and xj.close is not called.
+    ''' Stops frm1.Timer1 and closes the port, also after an error latched bErr.
     ''' </summary>
     Public Sub close()
         If xj Is Nothing Then Exit Sub
         Try
-            If bErr Then Exit Try
             frm1.Timer1.Stop()
             SyncLock "serialPortClose"
                 xj.close()
@@ -192,7 +192,7 @@ Public Class RS232
     ' Revert 64-bit WOW redirection to the original value.
     <DllImport("kernel32.dll", EntryPoint:="Wow64RevertWow64FsRedirection")>
     Public Shared Function RevertWow64Redirection(
-    ByRef handle As IntPtr) As Boolean
+    ByVal handle As IntPtr) As Boolean
     End Function
 
 End Class
