@@ -94,7 +94,6 @@ Partial Public Class Form1
 
             If REPROGRAMAR = False Then
 
-                b1 = Nothing
                 If b1 Is Nothing Then
                     MsgBox("rdwr=" & rdwr.ToString & " " & ini & " " & fin)
                     Throw New Exception("Error in command length.")
@@ -218,7 +217,7 @@ NV0:            i2 = 0
                         If np1216 AndAlso (InStr(LCase(zona), "code") = 0) Then
                             Dim b0() As Byte = {4, 0, 6}
                             For i = iini To ifin
-                                If rs.Write(b0) <> 0 Then
+                                If rs.Write(b0) <> b0.Length Then
                                     Return False
                                 End If
                             Next
