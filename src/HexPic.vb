@@ -241,8 +241,9 @@ Public Class HexPic
 
 			If es1012F Then
 				sDir4Inic = Hex(DirPalHex * 2)
+			Else
+				sDir4Inic = Hex(DirPalHex)
 			End If
-			sDir4Inic = Hex(DirPalHex)
 			If Len(sDir4Inic) > 8 Then sDir4Inic = Mid(sDir4Inic, 1, 8)
 
 			' An address above 16 bits emits a type 04 record only when its upper half changes.

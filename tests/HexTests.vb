@@ -1,6 +1,7 @@
+Imports System.IO
 Imports System.Reflection
 
-''' <summary>Hex tables: packets built from them for the unit.</summary>
+''' <summary>Hex tables: packets built from them for the unit, and saving them as a hex file.</summary>
 <Collection("program")>
 Public Class HexTests
 
@@ -30,5 +31,17 @@ Public Class HexTests
                        App.Field(Of Timer)("Timer1").Start()
                    End Sub)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub SavingATableFor12Or14BitPartsWritesByteAddresses()
+        Dim t As New DataTable
+        For Each c As String In {"dir", "w0", "w1", "w2", "w3", "text"}
+            t.Columns.Add(c)
+        Next
+        t.Rows.Add("0010", "0123", "0456", "0789", "0ABC", "")
+        Dim ms As New MemoryStream
+        ClassDLL_SCI.HexPic.saveHex(t, ms, True, &H2007)
+        Assert.Equal({":020000040000FA", ":08002000230156048907BC0A04", ":00000001FF", ""}, Text.Encoding.ASCII.GetString(ms.ToArray()).Split({vbCrLf, vbLf}, StringSplitOptions.None))
     End Sub
 End Class
