@@ -124,7 +124,7 @@ Partial Public Class Form1
                 fMA = iic + 15
                 If Hex(iic) = "300008" Then
                     Try
-                        fMA = Integer.Parse(CStr(ds.Tables(0).Rows(iic - 3)(0)), NumberStyles.HexNumber)
+                        fMA = Integer.Parse(CStr(ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 3)(0)), NumberStyles.HexNumber)
                     Catch ex As Exception
 
                     End Try
@@ -505,7 +505,7 @@ xy:
                             ' loop ends and the block counts as written, so padding beyond the
                             ' file's data goes unchecked.
                             If b5(0) <> br2(NVG - 2) Then
-                                If (i1b * 265 + i2b) * 256 + i3b < fMA Then
+                                If (i1b * 256 + i2b) * 256 + i3b < fMA Then
                                 Else
                                     Exit For
                                 End If
@@ -525,7 +525,7 @@ xy:
                                 Return False
                             End If
                             If b5(0) <> br2(NVG - 1) Then
-                                If (i1b * 265 + i2b) * 256 + i3b < fMA Then
+                                If (i1b * 256 + i2b) * 256 + i3b < fMA Then
                                 Else
                                     Exit For
                                 End If
