@@ -815,6 +815,8 @@ Z1:
         Catch ex As Exception
             Dim text As String
             text = ex.ToString
+            dlg_Log.logfile(ex, "")
+            MsgBox("Error in hex file: " & ex.Message)
         End Try
     End Sub
 End Class
