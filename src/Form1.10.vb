@@ -94,7 +94,6 @@ Partial Public Class Form1
 
             If REPROGRAMAR = False Then
 
-                b1 = Nothing
                 If b1 Is Nothing Then
                     MsgBox("rdwr=" & rdwr.ToString & " " & ini & " " & fin)
                     Throw New Exception("Error in command length.")
@@ -125,7 +124,7 @@ Partial Public Class Form1
                 fMA = iic + 15
                 If Hex(iic) = "300008" Then
                     Try
-                        fMA = Integer.Parse(CStr(ds.Tables(0).Rows(iic - 3)(0)), NumberStyles.HexNumber)
+                        fMA = Integer.Parse(CStr(ds.Tables(0).Rows(ds.Tables(0).Rows.Count - 3)(0)), NumberStyles.HexNumber)
                     Catch ex As Exception
 
                     End Try
@@ -218,7 +217,7 @@ NV0:            i2 = 0
                         If np1216 AndAlso (InStr(LCase(zona), "code") = 0) Then
                             Dim b0() As Byte = {4, 0, 6}
                             For i = iini To ifin
-                                If rs.Write(b0) <> 0 Then
+                                If rs.Write(b0) <> b0.Length Then
                                     Return False
                                 End If
                             Next
@@ -506,7 +505,7 @@ xy:
                             ' loop ends and the block counts as written, so padding beyond the
                             ' file's data goes unchecked.
                             If b5(0) <> br2(NVG - 2) Then
-                                If (i1b * 265 + i2b) * 256 + i3b < fMA Then
+                                If (i1b * 256 + i2b) * 256 + i3b < fMA Then
                                 Else
                                     Exit For
                                 End If
@@ -526,7 +525,7 @@ xy:
                                 Return False
                             End If
                             If b5(0) <> br2(NVG - 1) Then
-                                If (i1b * 265 + i2b) * 256 + i3b < fMA Then
+                                If (i1b * 256 + i2b) * 256 + i3b < fMA Then
                                 Else
                                     Exit For
                                 End If
@@ -816,6 +815,8 @@ Z1:
         Catch ex As Exception
             Dim text As String
             text = ex.ToString
+            dlg_Log.logfile(ex, "")
+            MsgBox("Error in hex file: " & ex.Message)
         End Try
     End Sub
 End Class
