@@ -152,7 +152,6 @@ Public Class CAT
     Public Function xrj(Optional ByVal numPTT As Integer = -1) As String
         sCmd = "xr"
         If Form1.bIsConnected = False AndAlso Form1.bCli = False Then Return ""
-        sCmd += ""
         ' Turns off the repeat check so that repeated "xr" polls are sent each time instead of
         ' being suppressed as duplicates.
         verifyLastCmd = False
@@ -240,7 +239,6 @@ Public Class CAT
     Public Function CP(Optional ByVal newCapacityValue As Integer = -1) As String
         If Form1.bIsConnected = False AndAlso Form1.bCli = False Then Return ""
         Dim sCmdResp As String = ""
-        Dim resCmd As Boolean
         sCmd = "CP"
 
         If newCapacityValue > -1 Then
@@ -248,7 +246,7 @@ Public Class CAT
             ' digits.
             sCmd += String.Format("{0:000}", newCapacityValue)
         End If
-        resCmd = Me.sendCmd()
+        Me.sendCmd()
         Me.sendCmdEnd()
         Dim iFold As Boolean
         sCmdResp = ""
@@ -280,7 +278,6 @@ Public Class CAT
     ' *****************************************************************
     Public Function BN(Optional ByVal newBand As Integer = -1) As String
         If Form1.bIsConnected = False AndAlso Form1.bCli = False Then Return ""
-        Dim bContinue As Boolean = False
 
         sCmd = "BN"
 
@@ -289,7 +286,7 @@ Public Class CAT
             sCmd += newBand.ToString
         End If
 
-        Dim resCmd As Boolean = Me.sendCmd()
+        Me.sendCmd()
         Me.sendCmdEnd()
 
         If newBand > -1 Then Return "" 'it is not necessary to read anything.
@@ -315,7 +312,7 @@ Public Class CAT
         Me.sendCmdEnd()
 
         ' Drains the reply, which is then discarded.
-        Dim sCmdResp As String = getCmd()
+        getCmd()
     End Sub
 
 

@@ -129,8 +129,6 @@ Public Class C_Panel
             e.Graphics.DrawImage(bmpCristal, New Point(0, 0))
         Catch ex As Exception
             ' Any exception ends this paint pass silently, leaving later layers undrawn.
-            Dim any As String = ex.ToString
-            Dim cool As String = any
         End Try
     End Sub
 

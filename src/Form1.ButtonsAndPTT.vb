@@ -39,7 +39,6 @@ Partial Public Class Form1
             End If
 
 
-            Dim Pb As PictureBox = sender
             ' Dispatch uses the first five characters of the control name, so new buttons must
             ' keep the pbBan, pbAtt, pbAnt or pbPre prefix.
             Dim sMode As String = Mid(sender.name, 1, 5)
@@ -106,7 +105,6 @@ Partial Public Class Form1
                 End If
             End If
 
-            Dim Pb As PictureBox = sender
             Dim sMode As String = Mid(sender.name, 1, 5)
             Select Case sMode
                 Case "pbBan"
@@ -177,14 +175,6 @@ Partial Public Class Form1
             For j = 0 To vpbBands.Length - 1
                 If vpbBands(j).Name = CType(sender, PictureBox).Name Then Exit For
             Next
-
-            Dim bReset As Boolean
-            bReset = False
-            If (state.cur_iBand = 0) Then
-                bReset = False
-            Else
-                bReset = True
-            End If
 
             desconectarDummy()
         Catch ex As Exception
@@ -287,15 +277,12 @@ Partial Public Class Form1
         Try
 
             If state.cur_iBand = 0 Then Exit Sub
-            Dim i As Integer
             Dim j As Integer
-            Dim vbMemStat(vpbMem.Length - 1) As Boolean
             For j = 0 To vpbMem.Length - 1
                 If vpbMem(j).Name = CType(sender, PictureBox).Name Then
                     ' If no slot name matches, iCurMem keeps its previous value.
                     iCurMem = j
                 End If
-                If Not state.memory(j) Is Nothing Then vbMemStat(j) = True
             Next
 
             If bAllowStockMem Then
@@ -591,7 +578,6 @@ l0:
 
             ElseIf rta2 = "PTT0;" Then   ' PTT 'OFF'
 
-                Dim old_iBand As Integer = oldBand
                 ' Restores the band saved when PTT went on. A PTT0 while not transmitting changes
                 ' nothing.
                 If (bPTT) Then

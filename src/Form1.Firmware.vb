@@ -4,7 +4,6 @@ Imports Tiny_CAT.RS232
 Imports System.ComponentModel
 Imports System.IO
 Imports System.Globalization
-Imports ClassDLL_SCI
 Imports System.Data.OleDb
 
 Partial Public Class Form1
@@ -18,7 +17,6 @@ Partial Public Class Form1
     ''' progress form is closed in every case.
     ''' </summary>
     Function grabaPaquetes(ini As String, fin As String, esEEPROM As Boolean, rdwr As Integer, datos As String, REPROGRAMAR As Boolean) As Boolean
-        Dim Status1 As Integer
         ' Timer1 is stopped here and not restarted in this function.
         Timer1.Stop()
 
@@ -39,9 +37,7 @@ Partial Public Class Form1
             Dim iiniReprog, ifinReprog1, ifinReprog2 As Integer
             Dim iini, ifin As Integer
 
-            Dim ti As Integer
             Dim i As Integer
-            Dim i1 As Integer
             ' Inclusive address count, e.g. ini 0 and fin 3F give 64.
             Dim w As Integer = Integer.Parse(fin, NumberStyles.HexNumber) - Integer.Parse(ini, NumberStyles.HexNumber) + 1
             If rdwr >= 100 And rdwr <= 101 Then
@@ -54,14 +50,9 @@ Partial Public Class Form1
             iini = Integer.Parse(ini, NumberStyles.HexNumber)
             ifin = Integer.Parse(fin, NumberStyles.HexNumber)
 
-            Dim datai As Integer
-            Dim NroComBloq As Integer
-
             Dim sm As Integer
 
-            Dim i4 As Integer
-            Dim destino1 As Integer
-            Dim iMA, fMA As Integer
+            Dim fMA As Integer
 
             ' Left-pads with zeros and keeps the six rightmost digits, e.g. "100" becomes
             ' "000100".
@@ -84,8 +75,6 @@ Partial Public Class Form1
 
             End If
 
-
-            Dim Data16 As UInt16
 
             Dim i2 As Integer = 0
 
@@ -139,8 +128,6 @@ Partial Public Class Form1
 
                 ' First block covers 64 addresses, e.g. iini 0x000 gives ifin 0x03F.
                 ifin = iini + 63
-
-                ti = 0
 
                 dlg_Log.logfile(Nothing, "iiniReprog=" & Hex(iiniReprog) & " ifinReprog2=" & Hex(ifinReprog2))
 
@@ -411,8 +398,6 @@ xy:
                     End If
                     Dim NVG As Integer
 
-                    Dim mul As Double = 100 / (ifinReprog2 - iiniReprog)
-
                     Dim i2bs As String = Hex(i2b)
 
                     ' Pads the middle and low address bytes to two hex digits for the log and
@@ -430,8 +415,6 @@ xy:
 
                     dlg_Log.logfile(Nothing, "Updating...   address: " & i2bs & i3bs)
                     fs.Text = "Updating...   address: " & i2bs & i3bs
-
-                    Dim tiempo1 As TimeSpan = New TimeSpan(Now.Ticks)
 
                     For NVG = 0 To br2.Length - 1 + 1
 
@@ -487,8 +470,6 @@ xy:
                             Dim b5(0) As Byte
                             Dim l1b As Integer = 0
 
-                            tiempo1 = New TimeSpan(Now.Ticks)
-
                             l1b = RS232.xj.Read(b5, b5.Length)
                             If l1b <> b5.Length Then
                                 fs.Close()
@@ -499,7 +480,6 @@ xy:
                             End If
                             Application.DoEvents()
 
-                            tiempo1 = New TimeSpan(Now.Ticks)
                             ' Each verify step reads back two bytes and compares them with the
                             ' pair sent. A mismatch below fMA fails the update. At or past fMA the
                             ' loop ends and the block counts as written, so padding beyond the
@@ -554,7 +534,6 @@ xy:
                             Continue For
                         End If
                         Dim b1b(0) As Byte
-                        tiempo1 = New TimeSpan(Now.Ticks)
                         Application.DoEvents()
                         rs.Read(b1b, False)
                         ' The reply after step 0 must be 2 and after step 1 must be 33. Any other
@@ -648,12 +627,6 @@ xy:
 
             Dim fila() As String = Split(txt, vbCrLf)
 
-            Dim DescrDevice As String = ""
-            Dim PartID As String = ""
-            Dim modDevice As String = ""
-            Dim clk As String = ""
-            Dim feature As Boolean = False
-            PartID = ""
             Dim errMsg As String = ""
 
             i.initCero = True
@@ -714,7 +687,6 @@ zz:
 
             Dim ini As Integer
             Dim fin As Integer
-            Dim told As Integer
             Dim saltoL As Integer
 ' Each group is 8 addresses stepped by 2, or 4 addresses stepped by 1 when np1012 is set. E.g. a
 ' single entry at 0x104 gives 0x100 and 0x102 blank, 0x104 with its value and 0x106 blank.
@@ -802,19 +774,11 @@ Z1:
 
             End If
 
-            Dim fHex As DateTime = IO.File.GetLastWriteTime(fs.Name)
-            Dim nombreRutaArch() As String
-            nombreRutaArch = Split(fs.Name, "\")
-
             Try
 
             Catch ex As Exception
-                Dim text As String
-                text = ex.ToString
             End Try
         Catch ex As Exception
-            Dim text As String
-            text = ex.ToString
             dlg_Log.logfile(ex, "")
             MsgBox("Error in hex file: " & ex.Message)
         End Try

@@ -153,7 +153,7 @@ Partial Public Class Form1
 
     Private Sub btnAbout_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnAbout.Click
         Dim f As New Form3
-        Dim res = f.ShowDialog(Me)
+        f.ShowDialog(Me)
     End Sub
 
     Public Function getFr(capacity As Integer, iBand As Integer) As String
@@ -324,14 +324,10 @@ Partial Public Class Form1
         Try
             Dim iTable As Integer
             Dim i As Integer
-            Dim sExeName As String = Application.ExecutablePath
-            Dim sFilenameDivided() As String = Split(sExeName, "\")
             Dim posDouble As Double
             Dim nn As Integer = 0
             If state IsNot Nothing Then state.setBand(1, True)
             For iTable = 0 To tblFrNoms.Length - 1
-                sFilenameDivided(sFilenameDivided.Length - 1) = tblFrNoms(iTable)
-                Dim sPath As String = Join(sFilenameDivided, "\")
                 Dim fs As New System.IO.FileStream(getNomPath(tblFrNoms(iTable)), IO.FileMode.Open, IO.FileAccess.Read)
                 Dim sr As New System.IO.StreamReader(fs)
                 Dim fr As String = sr.ReadToEnd
@@ -411,7 +407,7 @@ Partial Public Class Form1
                 ' 1-based band.
                 For i = 5 To tblIniFin(iTable).Length - 1 Step 2
                     f = tblIniFin(iTable)(i)
-                    tblIniFin(iTable)(i + 1) = getPosFromFreq(CDbl(f * 1000000), iTable + 1)
+                    tblIniFin(iTable)(i + 1) = getPosFromFreq(f * 1000000, iTable + 1)
                 Next
             Next
         Catch ex As Exception

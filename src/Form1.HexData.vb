@@ -13,7 +13,6 @@ Partial Public Class Form1
             'Regresa data a DataTable 
             Dim i, j, k, n, m As Integer
             Dim r1 As DataRow
-            Dim col1 As DataColumn
 
             If nuevaTabla Then
                 ds.Tables.Clear()
@@ -21,7 +20,6 @@ Partial Public Class Form1
 
                 'Agrega las columnas
                 For i = 0 To 5
-                    col1 = New DataColumn(i.ToString)
                     DT1.Columns.Add(New DataColumn(i.ToString, GetType(String)))
                 Next
                 ds.Tables.Add(DT1)

@@ -211,7 +211,6 @@ Partial Public Class Form1
                 e.Handled = True
             End If
             If e.KeyCode = Keys.Right Then
-                Dim curCtrlCod As Integer = 1
                 Try
                     ' The timer is held for the whole CAT exchange and restarted only on success.
                     Timer1.Stop()
@@ -226,7 +225,6 @@ Partial Public Class Form1
                     bError = True
                 End Try
             ElseIf e.KeyCode = Keys.Left Then
-                Dim curCtrlCod As Integer = 1
                 Try
                     Timer1.Stop()
                     conectar(False, False)
@@ -280,7 +278,7 @@ Partial Public Class Form1
                 e.Handled = True
             ElseIf e.KeyCode = Keys.F10 Then
                 Try
-                    Dim s As String = CStr(InputBox("CAT Cmd=", "Send CAT command"))
+                    Dim s As String = InputBox("CAT Cmd=", "Send CAT command")
                     state.cat1.sendStringCmd(s, False)
                 Catch ex As Exception
                     bError = True
@@ -292,7 +290,7 @@ Partial Public Class Form1
                 e.Handled = True
             ElseIf e.KeyCode = Keys.F3 Then
                 Try
-                    Dim s As String = CStr(InputBox("Frequency (MHz)=", "Freq", "1.800"))
+                    Dim s As String = InputBox("Frequency (MHz)=", "Freq", "1.800")
                     Dim d As Double
                     If Double.TryParse(s, Globalization.NumberStyles.Number, us, d) Then
                         ' MHz to kHz, capped at 50000 kHz; the text is parsed with the us culture.
@@ -394,7 +392,6 @@ Partial Public Class Form1
         ' A call while the busy flag is set is dropped, not queued.
         If enUsoBtn Then Exit Sub
         Try
-            Dim fr As String
             conectar(False, False)
             ' FA takes Hz, so kHz is multiplied by 1000.
             state.cat1.FA(frEnKHz * 1000)
@@ -406,7 +403,7 @@ Partial Public Class Form1
             Dim _CP As String
             Dim iC As Integer
             Dim s As String = ""
-            fr = state.cat1.FA(-1)
+            state.cat1.FA(-1)
             desconectarDummy()
             lblFr.Text = String.Format(us, "{0:##.##0 MHz}", frEnKHz / 1000)
 

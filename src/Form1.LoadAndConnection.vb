@@ -122,13 +122,6 @@ Partial Public Class Form1
 
         'es tan solo informacion de estado
         state.frm = Me
-        Dim bAmp As Boolean = False
-        If state.cur_iBand = 0 Then
-            'off
-            bAmp = False
-        Else
-            bAmp = True
-        End If
 
         'la banda bypass (por ejemplo) son los valores mínimos 
         state.setBand(0, True)
@@ -213,7 +206,6 @@ Partial Public Class Form1
 
         '1 a la vez
         enUsoBtn = True
-        Static bAppEnd As Boolean = True
 
         If bIsConnected Then
             enUsoBtn = bEnUsoOld
@@ -245,7 +237,6 @@ Partial Public Class Form1
                     If bDspMsg Then
                         MsgBox("Can't open the device." & vbNewLine & "Try unplugging and pluggind again the Usb cable.", MsgBoxStyle.Exclamation, "Error")
                     End If
-                    bAppEnd = True
                 Else
                     '----- conectó--------
 
@@ -285,7 +276,6 @@ Partial Public Class Form1
             Else
                 '---- NO HAY DISP
                 bIsConnected = False
-                bAppEnd = True
 
                 If bDspMsg Then MsgBox("Device seems to be unplugged.")
 
@@ -410,9 +400,7 @@ Partial Public Class Form1
 
             If r.grabar(i) Then
                 Me.Cursor = System.Windows.Forms.Cursors.Default
-                Dim msg As String = ""
-
-                MsgBox("Write tables succeeded." & msg, MsgBoxStyle.Information)
+                MsgBox("Write tables succeeded.", MsgBoxStyle.Information)
 
                 ' The tables are reloaded and Timer1 restarted only after a successful write.
                 setFrTable()
@@ -455,8 +443,6 @@ Partial Public Class Form1
             If bIsConnected Then
                 Exit Sub
             End If
-
-            Dim bTest = bIsConnected
 
             Dim bDevice = USBClass.GetUSBDevice(VID, PID, DP, True)
             If bDevice Then
@@ -740,7 +726,7 @@ Partial Public Class Form1
         For i = 0 To vpbStep.Length - 1
             ' The step box is found by Name, so sender must be one of vpbStep, and vPaso needs an
             ' entry for each index.
-            If vpbStep(i).Name = DirectCast(sender, PictureBox).Name Then Exit For
+            If vpbStep(i).Name = p.Name Then Exit For
         Next
 
         Static f As New Font("Arial", 10, FontStyle.Bold)

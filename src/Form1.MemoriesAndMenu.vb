@@ -219,9 +219,6 @@ Partial Public Class Form1
             Dim fin As Integer
             Dim dif As Integer
 
-            Dim basePath As String = Application.StartupPath
-            Dim dataFile As String = basePath & "\pics.mdb"
-
             ' The first column holds hex addresses. The first row gives the start of the image and
             ' the last row gives its end.
             ini = Integer.Parse(DT1.Rows(0)(0), Globalization.NumberStyles.HexNumber)
@@ -271,7 +268,6 @@ Partial Public Class Form1
                 c.cat1.RPG()
                 dlg_Log.logfile(Nothing, "Sent reprogm. cmd")
                 Dim b(0) As Byte
-                Dim dt As New TimeSpan(Now.Ticks)
                 ' The device must answer with the single byte 10 before 23 is sent. Any other
                 ' reply skips the packet write, so bRet stays False and "Update has failed" is
                 ' shown.

@@ -1,4 +1,3 @@
-Imports xjjo
 Imports System.IO
 Imports System.Threading
 Imports System.Data.OleDb

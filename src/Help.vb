@@ -28,7 +28,6 @@ Public Class Help
             WebBrowser1.Navigate(helpFolder & "\help.htm")
         Catch x As Exception
             Dim msg = x.ToString
-            Dim txt As String = msg
             ' No message box is shown while the application is closing.
             If Form1.bNeedsToClose Then
                 Exit Sub

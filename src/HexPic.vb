@@ -29,7 +29,6 @@ Public Class HexPic
 		Dim i As Integer = 0
 		Dim f, j, k, m, n As Integer
 		Dim offset As Integer = 0
-		Dim dp As Integer
 		Dim np10F200 As Boolean = False		 'Style numbering offset (addr and val) as 10F200 from 10f204
 		Dim np10F200_addr As Boolean = False
 		Dim br As Boolean = False
@@ -175,8 +174,7 @@ Public Class HexPic
 			If i <> 0 Then
 			Else
 				Dim s As String = ex.ToString & vbCrLf & e
-				Dim d = s
-				MessageBox.Show(s.ToString)
+				MessageBox.Show(s)
 			End If
 		End Try
 	End Function
@@ -212,7 +210,6 @@ Public Class HexPic
 	Public Shared Sub saveHex(ByVal dt1 As DataTable, ByVal ws As Stream, ByVal es1012F As Boolean, ByVal pconfig As Integer)
 
 		Dim contLin, contCol As Integer
-		Dim sCheckSum, sCs As String
 		Dim txtLinHex As String = ""
 		Dim sResto As String = ""
 		Dim sDir4Inic As String

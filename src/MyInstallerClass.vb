@@ -21,8 +21,6 @@ Public Class MyInstallerClass
 		MyBase.Install(stateSaver)
 		Dim nomWin As String = ""
 		Dim nomDrv As String = ""
-		Dim txt1 As String = ""
-		Dim txt2 As String = ""
 		Try
 			'Look for the subdirectory of "TARGETDIR" that contains the standard CATx service:
 			path = Me.Context.Parameters("name") & "\DPInst.exe"

@@ -72,7 +72,6 @@ Public Class RS232
     ''' </summary>
     Public Function Read(ByRef b() As Byte, Optional ByVal bIsPTT As Boolean = False) As Integer
         Dim i As Integer = 0
-        Dim h As IntPtr
         Dim gch As GCHandle
         Try
             If bErr Then
@@ -80,7 +79,6 @@ Public Class RS232
             End If
             SyncLock "rd"
                 gch = GCHandle.Alloc(b, GCHandleType.Pinned)
-                h = gch.AddrOfPinnedObject
                 i = xj.Read(b, b.Length)
                 gch.Free()
                 If i = 0 Then

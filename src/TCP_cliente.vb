@@ -131,20 +131,16 @@ Public Class C_Cliente_TCP_UDP
             LocalIpAddress = System.Net.Dns.Resolve(System.Net.Dns.GetHostName).AddressList(0).ToString
             udpCli = New UdpClient(ANYPORT)
 
-            Dim sendBytes As Byte() = New Byte(255) {}
-            sendBytes = System.Text.Encoding.ASCII.GetBytes(strDato)
+            Dim sendBytes As Byte() = System.Text.Encoding.ASCII.GetBytes(strDato)
 
 
             Dim Server As System.Net.IPHostEntry = System.Net.Dns.GetHostByName(nomServidor)
             Dim serverEndPoint As System.Net.IPEndPoint = New System.Net.IPEndPoint(Server.AddressList(0), portCliUDP)
-            Dim enviados As Integer
-            enviados = udpCli.Send(sendBytes, sendBytes.Length, serverEndPoint)     'Send the message
-
-            Dim myReadBuffer() As Byte = New [Byte](511) {}
+            udpCli.Send(sendBytes, sendBytes.Length, serverEndPoint)     'Send the message
 
             ' Waits one second for the reply, as TCPSend does.
             udpCli.Client.ReceiveTimeout = 1000
-            myReadBuffer = udpCli.Receive(serverEndPoint)
+            Dim myReadBuffer() As Byte = udpCli.Receive(serverEndPoint)
 
             ret.sRet = System.Text.Encoding.ASCII.GetString(myReadBuffer)
             Trace.WriteLine(String.Format("UDP: {0} bytes recibidos", myReadBuffer.Length))

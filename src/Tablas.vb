@@ -37,9 +37,6 @@ Public Class Tablas
 	Private Function open_and_getTable(ByVal numFile As Integer, ByVal nom As String) As Boolean
 		Dim i, nline As Integer
 		Try
-			Dim start_PATH = Split(Application.ExecutablePath, "\")
-			start_PATH(start_PATH.Length - 1) = nom
-			Dim rutaArhx = Join(start_PATH, "\")
 			Dim fstr As New FileStream(Form1.getNomPath(nom), FileMode.Open, FileAccess.Read)
 			Dim sr As New StreamReader(fstr)
 			Dim Str As String = sr.ReadToEnd
@@ -49,7 +46,6 @@ Public Class Tablas
 
 			Dim f As Double
 			Dim cval As Short
-			Dim mult As Long
 
 			i = 0
 			' Grows the outer arrays to numFile + 1 and each table to 64 entries. Entries past the
@@ -75,7 +71,7 @@ Public Class Tablas
 							' A valid line after 64 are stored asks: No aborts the whole load and Yes
 							' keeps the first 64.
 							If i > maxNLn - 1 Then
-								Dim ret = MsgBox(String.Format("More than " & maxNLn.ToString & " lines (maximum allowed) in File={0}. " & vbCrLf & "Further lines will be ignored. Continue?", nom, nline), CType(MsgBoxStyle.Exclamation + MsgBoxStyle.YesNo, MsgBoxStyle))
+								Dim ret = MsgBox(String.Format("More than " & maxNLn.ToString & " lines (maximum allowed) in File={0}. " & vbCrLf & "Further lines will be ignored. Continue?", nom, nline), MsgBoxStyle.Exclamation + MsgBoxStyle.YesNo)
 								If ret = vbNo Then
 									Return (False)
 								End If
@@ -258,7 +254,7 @@ Public Class Tablas
 
 					t(0) = CByte(Fr(i)(j) \ &H100)
 					t(1) = CByte(Fr(i)(j) Mod &H100)
-					Dim rrr = rs.Write(t)
+					rs.Write(t)
 					na += 2
 					If na = maxNLn Then	 'Lee
 						na = 0
@@ -358,10 +354,10 @@ Public Class Tablas
 					' table the low byte wraps to 0 and the high byte lands on initialPosPIC + i
 					' for the next table.
 					If initialPos(2) + 2 < 256 Then
-						initialPos(2) += CByte(2)
+						initialPos(2) += 2
 					Else
 						initialPos(2) = 0
-						initialPos(1) += CByte(1)
+						initialPos(1) += 1
 					End If
 
 					If rs.Write(en) <> en.Length Then
@@ -387,10 +383,10 @@ Public Class Tablas
 					End If
 
 					If initialPos(2) + 2 < 256 Then
-						initialPos(2) += CByte(2)
+						initialPos(2) += 2
 					Else
 						initialPos(2) = 0
-						initialPos(1) += CByte(1)
+						initialPos(1) += 1
 					End If
 					Dim actualPercentCompleted As Integer = (((i * maxNLn) + e) * 100) / tot_bytes
 					If actualPercentCompleted <> prg.ProgressBar1.Value Then
