@@ -198,12 +198,12 @@ Public Class CAT
             getCmd()
             Return ""
         Else
-            Dim curException As String = ""
+            Dim reply As String = ""
             cmdRes = ""
             For i = 0 To 0
-                curException = getCmd(True)
-                If curException = "" Then Exit For
-                cmdRes = curException
+                reply = getCmd(True)
+                If reply = "" Then Exit For
+                cmdRes = reply
             Next
 
         End If
@@ -248,7 +248,7 @@ Public Class CAT
         End If
         Me.sendCmd()
         Me.sendCmdEnd()
-        Dim iFold As Boolean
+        Dim bBadReply As Boolean
         sCmdResp = ""
 
 
@@ -259,13 +259,13 @@ Public Class CAT
             System.Threading.Thread.Sleep(50)
         Next
         sCmdResp = Me.getCmd()
-        iFold = False
+        bBadReply = False
         ' A reply that does not start with "CP" raises an error box but is still returned.
         If Left(sCmdResp, 2) <> "CP" Then
-            iFold = True
+            bBadReply = True
 
         End If
-        If iFold Then
+        If bBadReply Then
             MsgBox("Error. Received message for capacity=" & sCmdResp)
         End If
         Return sCmdResp
@@ -335,17 +335,17 @@ Public Class CAT
             System.Threading.Thread.Sleep(50)
         Next
         Dim sCmdResp As String = getCmd()
-        Dim iFold As Boolean = False
+        Dim bBadReply As Boolean = False
         ' Only a reply that does not start with "FA" raises the error box. The parse result leaves
-        ' iFold False.
+        ' bBadReply False.
         If Left(sCmdResp, 2) = "FA" Then
             If Integer.TryParse(Mid(sCmdResp, 3, 11), fr) = False Then
-                iFold = False
+                bBadReply = False
             End If
         Else
-            iFold = True
+            bBadReply = True
         End If
-        If iFold Then
+        If bBadReply Then
             MsgBox("Error. Received message for Frequency (FA)=" & sCmdResp)
         End If
 

@@ -708,7 +708,7 @@ l9:
         End If
     End Sub
 
-    Private Sub tbMem1_TextChanged(sender As Object, e As EventArgs)
+    Private Sub tbMem_TextChanged(sender As Object, e As EventArgs)
         Dim i As Integer
         For i = 0 To vtbTxtMem.Length - 1
             If vtbTxtMem(i).Name = CType(sender, ZBobb.AlphaBlendTextBox).Name Then Exit For

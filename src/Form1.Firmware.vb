@@ -20,8 +20,8 @@ Partial Public Class Form1
         ' Timer1 is stopped here and not restarted in this function.
         Timer1.Stop()
 
-        Dim fs As progress = New progress
-        fs.Show()
+        Dim prg As progress = New progress
+        prg.Show()
 
         ' Scratch buffer, trimmed to the real length before sending.
         Dim br2(200000) As Byte
@@ -303,7 +303,7 @@ nv2:
                         Else
                             ' A high-byte slot below iini is filled with 255 so the byte count
                             ' stays aligned.
-                            br2(i2) = n511
+                            br2(i2) = maxByte
                             i2 += 1
                             If REPROGRAMAR Then
 
@@ -369,7 +369,7 @@ xy:
             ' Pads the block with 255 up to exactly sm bytes. In reprogram mode that is 64, so a
             ' short last row still sends a full block.
             While i2 < sm
-                br2(i2) = n511
+                br2(i2) = maxByte
                 i2 += 1
                 iAS2 += 1
             End While
@@ -388,8 +388,8 @@ xy:
                     Dim i1b As Integer = Integer.Parse(Mid(ini, Len(ini) - 5, 2), NumberStyles.HexNumber)
                     Dim i2b As Integer = Integer.Parse(Mid(ini, Len(ini) - 3, 2), NumberStyles.HexNumber)
                     Dim i3b As Integer = Integer.Parse(Mid(ini, Len(ini) - 1, 2), NumberStyles.HexNumber)
-                    If i3b > n511 Then
-                        i3b = n511
+                    If i3b > maxByte Then
+                        i3b = maxByte
                         Stop
                     End If
 
@@ -414,7 +414,7 @@ xy:
                     End If
 
                     dlg_Log.logfile(Nothing, "Updating...   address: " & i2bs & i3bs)
-                    fs.Text = "Updating...   address: " & i2bs & i3bs
+                    prg.Text = "Updating...   address: " & i2bs & i3bs
 
                     For NVG = 0 To br2.Length - 1 + 1
 
@@ -428,7 +428,7 @@ xy:
 
                         ' Percent of the requested range done. For a range 0..0x7FFF at 0x4000:
                         ' 16384 * 100 / 32767 = 50. The range end must be greater than its start.
-                        fs.ProgressBar1.Value = ((i1b * 65536 + i2b * 256 + i3b - (iiniReprog)) * 100) / (ifinReprog2 - iiniReprog)
+                        prg.ProgressBar1.Value = ((i1b * 65536 + i2b * 256 + i3b - (iiniReprog)) * 100) / (ifinReprog2 - iiniReprog)
 
                         Dim b4() As Byte = {8}
                         ' The command byte is 8 on step 0, 9 on step 1 (followed by the whole
@@ -441,7 +441,7 @@ xy:
                         End If
                         Dim l1 As Integer = rs.Write(b4)
                         If l1 <> b4.Length Then
-                            fs.Close()
+                            prg.Close()
                             MsgBox(String.Format("Error while sending b2. nv1={0} lb2={1}", NVG, l1))
                             Return False
                         End If
@@ -454,7 +454,7 @@ xy:
 
                             Dim l2 As Integer = rs.Write(br2)
                             If l2 <> br2.Length Then
-                                fs.Close()
+                                prg.Close()
                                 dlg_Log.logfile(Nothing, String.Format("Error while trying to write. nv1={0} lbv={1}", NVG, l2))
                                 MsgBox(String.Format("Error while trying to write. nv1={0} lbv={1}", NVG, l2))
                                 Return False
@@ -472,7 +472,7 @@ xy:
 
                             l1b = RS232.xj.Read(b5, b5.Length)
                             If l1b <> b5.Length Then
-                                fs.Close()
+                                prg.Close()
                                 Dim msg2 As String = String.Format("Error in reading length (a): {0} bytes, a,b,c={1},{2},{3}", l1b, Hex(i1b), Hex(i2b), Hex(i3b))
                                 dlg_Log.logfile(Nothing, msg2)
                                 MsgBox(msg2)
@@ -489,7 +489,7 @@ xy:
                                 Else
                                     Exit For
                                 End If
-                                fs.Close()
+                                prg.Close()
                                 Dim msg2 As String = String.Format("Error in reading length (b): {0} bytes, a,b,c={1},{2},{3}", l1b, Hex(i1b), Hex(i2b), Hex(i3b))
                                 dlg_Log.logfile(Nothing, msg2)
                                 MsgBox(msg2)
@@ -498,7 +498,7 @@ xy:
                             End If
                             l1b = RS232.xj.Read(b5, b5.Length)
                             If l1b <> b5.Length Then
-                                fs.Close()
+                                prg.Close()
                                 Dim msg2 As String = String.Format("Error in reading length (c): {0} bytes, a,b,c={1},{2},{3}", l1b, Hex(i1b), Hex(i2b), Hex(i3b))
                                 dlg_Log.logfile(Nothing, msg2)
                                 MsgBox(msg2)
@@ -510,7 +510,7 @@ xy:
                                     Exit For
                                 End If
 
-                                fs.Close()
+                                prg.Close()
                                 Dim msg2 As String = String.Format("Error in reading length (d): {0} bytes, a,b,c={1},{2},{3}", l1b, Hex(i1b), Hex(i2b), Hex(i3b))
                                 dlg_Log.logfile(Nothing, msg2)
                                 MsgBox(msg2)
@@ -522,10 +522,10 @@ xy:
                             ' middle and high bytes, e.g. 00 01 FE becomes 00 02 00.
                             NVG += 1
                             i3b += 2
-                            If i3b > n511 Then
+                            If i3b > maxByte Then
                                 i3b = 0
                                 i2b += 1
-                                If i2b > n511 Then
+                                If i2b > maxByte Then
                                     i2b = 0
                                     i1b += 1
                                 End If
@@ -591,7 +591,7 @@ xy:
             Return False
         Finally
             Try
-                fs.Close()
+                prg.Close()
 
             Catch ex As Exception
 
@@ -621,15 +621,15 @@ xy:
             ' Files shorter than four characters are ignored.
             If Len(txt) < 4 Then Exit Sub
 
-            Dim i As New ClassDLL_SCI.HexPic
-            i.confPresent = False
+            Dim hexFile As New ClassDLL_SCI.HexPic
+            hexFile.confPresent = False
 
 
             Dim fila() As String = Split(txt, vbCrLf)
 
             Dim errMsg As String = ""
 
-            i.initCero = True
+            hexFile.initCero = True
             Dim errorl As String = ""
             ' Parsing stops at the first line Add rejects. Only the first error text is shown.
             For j As Integer = 0 To fila.Length - 1
@@ -639,17 +639,17 @@ xy:
                     ' The configuration limits passed to Add depend on the device family flags.
                     If np1216 Then
 
-                        If i.Add(fila(j), nomPic, np1012, pConfig, pConfig, np1216, errorl) = False Then
+                        If hexFile.Add(fila(j), nomPic, np1012, pConfig, pConfig, np1216, errorl) = False Then
                             Exit For
                         End If
                     ElseIf np1012 Then
 
-                        If i.Add(fila(j), nomPic, np1012, pConfig, 8190, np1216, errorl) = False Then
+                        If hexFile.Add(fila(j), nomPic, np1012, pConfig, 8190, np1216, errorl) = False Then
                             Exit For
                         End If
                     Else
 
-                        If i.Add(fila(j), nomPic, np1012, &H300000, &H300000, np1216, errorl) = False Then
+                        If hexFile.Add(fila(j), nomPic, np1012, &H300000, &H300000, np1216, errorl) = False Then
                             Exit For
                         End If
                     End If
@@ -667,20 +667,20 @@ xy:
 
 zz:
 
-            If i.initCero = False Then
-                Array.Copy(i.dir, 1, i.dir, 0, i.dir.Length - 1)
-                Array.Copy(i.val, 1, i.val, 0, i.val.Length - 1)
-                ReDim Preserve i.dir(UBound(i.dir) - 1), i.val(UBound(i.val) - 1)
+            If hexFile.initCero = False Then
+                Array.Copy(hexFile.dir, 1, hexFile.dir, 0, hexFile.dir.Length - 1)
+                Array.Copy(hexFile.val, 1, hexFile.val, 0, hexFile.val.Length - 1)
+                ReDim Preserve hexFile.dir(UBound(hexFile.dir) - 1), hexFile.val(UBound(hexFile.val) - 1)
 
             End If
 
             ' Trailing entries at address 0 are dropped.
-            While i.dir(UBound(i.dir)) = 0
-                ReDim Preserve i.dir(UBound(i.dir) - 1), i.val(UBound(i.val) - 1)
+            While hexFile.dir(UBound(hexFile.dir)) = 0
+                ReDim Preserve hexFile.dir(UBound(hexFile.dir) - 1), hexFile.val(UBound(hexFile.val) - 1)
             End While
 
-            Dim dirR(i.dir.Length - 1) As Integer
-            Dim valR(i.val.Length - 1) As Integer
+            Dim dirR(hexFile.dir.Length - 1) As Integer
+            Dim valR(hexFile.val.Length - 1) As Integer
 
             Dim j1 As Integer = 0
             Dim j2 As Integer = 0
@@ -692,16 +692,16 @@ zz:
 ' single entry at 0x104 gives 0x100 and 0x102 blank, 0x104 with its value and 0x106 blank.
 Z0:
             If np1012 Then
-                ini = 4 * Math.Floor(i.dir(j1) / 4)
+                ini = 4 * Math.Floor(hexFile.dir(j1) / 4)
                 saltoL = 1
                 fin = ini + 3
             Else
-                ini = 8 * Math.Floor(i.dir(j1) / 8)
+                ini = 8 * Math.Floor(hexFile.dir(j1) / 8)
                 saltoL = 2
                 fin = ini + 7
             End If
 Z1:
-            While ini < i.dir(j1)
+            While ini < hexFile.dir(j1)
                 ' Grows the arrays one slot at a time once padding makes them longer than the
                 ' parsed data.
                 If j2 >= dirR.Length Then
@@ -724,12 +724,12 @@ Z1:
 
             ' Copies parsed entries while they land exactly on the next expected address of the
             ' current group.
-            While j1 < i.dir.Length AndAlso ini = i.dir(j1) And ini <= fin
+            While j1 < hexFile.dir.Length AndAlso ini = hexFile.dir(j1) And ini <= fin
                 If j2 >= dirR.Length Then
                     ReDim Preserve dirR(j2), valR(j2)
                 End If
-                dirR(j2) = i.dir(j1)
-                valR(j2) = i.val(j1)
+                dirR(j2) = hexFile.dir(j1)
+                valR(j2) = hexFile.val(j1)
 
                 ini += saltoL
                 j1 += 1
@@ -754,20 +754,20 @@ Z1:
                 j2 += 1
             End While
             ' An entry not yet placed starts a new group at its own boundary.
-            If j1 < i.dir.Length Then
+            If j1 < hexFile.dir.Length Then
                 GoTo Z0
 
             End If
 
             ' The padded arrays replace the parsed ones before sorting and rebuilding the tables.
-            i.dir = dirR
-            i.val = valR
+            hexFile.dir = dirR
+            hexFile.val = valR
 
-            i.sort()
+            hexFile.sort()
             ds.Tables.Clear()
-            fillRows(i.dir, i.val, i.ind, True)
+            fillRows(hexFile.dir, hexFile.val, hexFile.ind, True)
 
-            If i.confPresent = False Then
+            If hexFile.confPresent = False Then
 
                 Dim DirHex1 As Integer
                 DirHex1 = Integer.Parse(CStr(DT1.Rows(0)(0)), NumberStyles.HexNumber)

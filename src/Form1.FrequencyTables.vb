@@ -173,12 +173,12 @@ Partial Public Class Form1
                 For i = 0 To tblFr(iBand).Length - 2
                     If i <> 0 Then If tblFr(iBand)(i)(0) < capacity Then Exit For
                 Next
-                i1 = CInt(255 - tblFr(iBand)(i - 1)(0))
-                i2 = CInt(255 - tblFr(iBand)(i)(0))
-                ' With n511 equal to 255 the two mirrorings cancel, so i1 and i2 end up as the raw
-                ' table positions; any other n511 shifts both before interpolating.
-                i2 = n511 - i2
-                i1 = n511 - i1
+                i1 = CInt(maxByte - tblFr(iBand)(i - 1)(0))
+                i2 = CInt(maxByte - tblFr(iBand)(i)(0))
+                ' The two mirrorings about maxByte cancel, so i1 and i2 end up as the raw table
+                ' positions.
+                i2 = maxByte - i2
+                i1 = maxByte - i1
                 ' Linear interpolation in Hz. Example: rows (200, 3500000) and (180, 4000000) with
                 ' capacity 190 give 3500000 + (-10)(500000)/(-20) = 3750000, shown as "3.750 MHz".
                 f1 = CDbl(tblFr(iBand)(i - 1)(1) + (capacity - i1) * (tblFr(iBand)(i)(1) - tblFr(iBand)(i - 1)(1)) / (i2 - i1))

@@ -44,7 +44,7 @@ Partial Public Class Form1
 
                 For m = 1 To 4
                     r1(m) = H4(65535)
-                    r1(5) = r1(5) + Chr(n511) + Chr(n511)
+                    r1(5) = r1(5) + Chr(maxByte) + Chr(maxByte)
                 Next m
 
                 n = 1
@@ -78,7 +78,7 @@ Partial Public Class Form1
                 i = m - 1
                 ' The text column is always exactly 8 characters, padded with Chr(255).
                 While Len(r1(5)) < 8
-                    r1(5) += Chr(n511)
+                    r1(5) += Chr(maxByte)
                 End While
                 If Len(r1(5)) > 8 Then r1(5) = Mid(r1(5), 1, 8)
 
@@ -243,8 +243,8 @@ Partial Public Class Form1
         Try
             ' The timer is stopped first so the form is shown only once.
             TmrStart.Stop()
-            frm4.Show()
-            frm4.mostrar()
+            devStatus.Show()
+            devStatus.mostrar()
         Catch err As Exception
 
         End Try

@@ -41,7 +41,7 @@ Partial Public Class Form1
         tbMemDummy.TabStop = False
         Me.Controls.Add(tbMemDummy)
         ' Keys pressed while the dummy has focus go to the same handler as the memory boxes.
-        AddHandler tbMemDummy.KeyDown, AddressOf tbMem1_KeyDown
+        AddHandler tbMemDummy.KeyDown, AddressOf tbMem_KeyDown
 
         '- CREACION DE TEXBOXES DE LAS MEMORIAS---------------
         For i = 0 To vtbTxtMem.Length - 1
@@ -58,8 +58,8 @@ Partial Public Class Form1
             y += yInc
             Me.Controls.Add(vtbTxtMem(i))
 
-            AddHandler vtbTxtMem(i).KeyDown, AddressOf tbMem1_KeyDown
-            AddHandler vtbTxtMem(i).TextChanged, AddressOf tbMem1_TextChanged
+            AddHandler vtbTxtMem(i).KeyDown, AddressOf tbMem_KeyDown
+            AddHandler vtbTxtMem(i).TextChanged, AddressOf tbMem_TextChanged
 
             ' tbMem1 to tbMem5 refer to the first five boxes in vtbTxtMem.
             Select Case i
@@ -157,8 +157,8 @@ Partial Public Class Form1
         If Not RS232.xj.IsOpen Then
             ' Without an open port, the status window is prepared with "off" and TmrStart fires
             ' after 50 ms.
-            frm4 = New formDevStatus
-            frm4.lbltxt = "off"
+            devStatus = New formDevStatus
+            devStatus.lbltxt = "off"
             TmrStart.Interval = 50
             TmrStart.Start()
         End If
@@ -249,8 +249,8 @@ Partial Public Class Form1
 
                     bIsConnected = True
 
-                    frm4 = New formDevStatus
-                    frm4.lbltxt = ""
+                    devStatus = New formDevStatus
+                    devStatus.lbltxt = ""
                     TmrStart.Interval = 50
                     TmrStart.Start()
 
@@ -464,8 +464,8 @@ Partial Public Class Form1
                     ' window is reset here as well.
                     If bIsConnected = False Then
                         RS232.bErr(-1) = False
-                        frm4 = New formDevStatus
-                        frm4.lbltxt = ""
+                        devStatus = New formDevStatus
+                        devStatus.lbltxt = ""
                         TmrStart.Interval = 50
                         TmrStart.Start()
                     End If
@@ -510,8 +510,8 @@ Partial Public Class Form1
 
             'hay que prevenir excepciones en closing con "inprocess" y 
             'botón de accept disabled..
-            frm4 = New formDevStatus
-            frm4.lbltxt = "off"
+            devStatus = New formDevStatus
+            devStatus.lbltxt = "off"
             TmrStart.Interval = 50
             TmrStart.Start()
 

@@ -22,7 +22,7 @@ Partial Public Class Form1
 
 #End Region
 
-    Private Sub tbMem1_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles tbMemDummy.KeyDown
+    Private Sub tbMem_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles tbMemDummy.KeyDown
         ' Navigation keys and Enter move focus to the dummy box and go through the form-wide key
         ' handler.
         If e.keycode = Keys.Left OrElse e.keycode = Keys.Right OrElse e.keycode = Keys.Up OrElse e.keycode = Keys.Down OrElse e.keycode = Keys.Enter Then

@@ -186,7 +186,7 @@ Partial Public Class Form1
     Private devId As String
     Private extra As String
     Private rutaExe As String
-    Public frm4 As formDevStatus
+    Public devStatus As formDevStatus
     Public srv As RemoteServer
     Public cli As RemoteClient
     Public Shared bSrv As Boolean
@@ -204,7 +204,7 @@ Partial Public Class Form1
     Private Shared bConnLost As Boolean = False
     Private l As Long
     Private w As Long
-    Private Const n511 As Integer = 255
+    Private Const maxByte As Integer = 255
     Public Shared mi As Form1
     ''' <summary>
     ''' -1 is not a valid index into vpbBands or tblFrNoms, so the starting value cannot equal any

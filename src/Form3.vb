@@ -11,7 +11,7 @@ Public Class Form3
         ' Add any initialization after the InitializeComponent() call.
 
     End Sub
-    Private Sub help_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClose.Click
+    Private Sub btnClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClose.Click
         Me.Close()
     End Sub
 
@@ -20,7 +20,7 @@ Public Class Form3
         Label2.Text = "Version " & System.Windows.Forms.Application.ProductVersion
     End Sub
 
-    Private Sub btnHelp_Click_1(sender As Object, e As EventArgs) Handles btnHelp.Click
+    Private Sub btnHelp_Click(sender As Object, e As EventArgs) Handles btnHelp.Click
         Try
             ' Swaps the executable's file name for the manual's, so the PDF must sit in the same
             ' folder as the executable.

@@ -257,9 +257,9 @@ Public Class estadoBanda
 
     Public Delegate Sub setC2Del(o As setCObj)
 
-    Public Sub setC2(setCojb1 As setCObj)
-        Dim val As Integer = setCojb1.val
-        Dim sendCATcmd As Boolean = setCojb1.sendCATcmd
+    Public Sub setC2(o As setCObj)
+        Dim val As Integer = o.val
+        Dim sendCATcmd As Boolean = o.sendCATcmd
         Static G_iLast_Cval As Integer = -1, G_iLast_iBand As Integer = -1
         Try
             If parent.frm IsNot Nothing Then

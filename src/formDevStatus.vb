@@ -2,10 +2,10 @@ Public Class formDevStatus
     Dim cnt As Integer = 0
     Dim lbl2Loc As New Point(0, 0)
 
-    Private Sub Form4_Activated(sender As Object, e As EventArgs) Handles Me.Activated
+    Private Sub formDevStatus_Activated(sender As Object, e As EventArgs) Handles Me.Activated
     End Sub
 
-    Private Sub Form4_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub formDevStatus_Load(sender As Object, e As EventArgs) Handles Me.Load
 
         Label1.Text = "Tiny-CAT:"
         Label2.Text = lbltxt

@@ -65,13 +65,13 @@ Public Class LinkTests
     <Fact>
     Public Sub UnpluggingShowsDisconnectedAndPluggingBackConnects()
         App.Unplug()
-        App.WaitFor(Function() Not Form1.bIsConnected AndAlso App.UI(Function() Form.frm4.lbltxt) = "disconnected.", "no disconnected. status")
+        App.WaitFor(Function() Not Form1.bIsConnected AndAlso App.UI(Function() Form.devStatus.lbltxt) = "disconnected.", "no disconnected. status")
         App.WaitFor(Function() Not App.UI(Function() RS232.xj.IsOpen), "the link stayed open")
         ' A port that cannot be opened is logged and leaves the program running.
         Assert.False(App.UI(Function() Form1.rs.Open({"/nonexistent/tty"})))
         App.ClearPrinted()
         App.Plug()
-        App.WaitFor(Function() Form1.bIsConnected AndAlso App.UI(Function() Form.frm4.lbltxt) = "attached!", "no attached! status")
+        App.WaitFor(Function() Form1.bIsConnected AndAlso App.UI(Function() Form.devStatus.lbltxt) = "attached!", "no attached! status")
         App.WaitPrinted("BN1;")
     End Sub
 

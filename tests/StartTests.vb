@@ -23,7 +23,7 @@ Public Class StartTests
         Assert.Equal(230.0, Form1.tblIniFin(0)(3))
         Assert.InRange(Form.state.curState.CVal, 10, 240)
         Assert.Contains("BN1;", App.Received())
-        App.WaitFor(Function() Form.frm4.lbltxt = "attached!", "no attached! status")
+        App.WaitFor(Function() Form.devStatus.lbltxt = "attached!", "no attached! status")
         Dim log As String() = File.ReadAllLines(dlg_Log.logPath)
         Assert.Contains(log, Function(l) l.Contains("------------- START ------------"))
         Assert.Contains(log, Function(l) l.Contains("sent=BN1;"))
@@ -38,7 +38,7 @@ Public Class StartTests
         Assert.False(Form1.bIsConnected)
         Assert.True(Form1.prueba)
         Assert.Equal(1, Form.state.cur_iBand)
-        App.WaitFor(Function() Form.frm4.lbltxt = "disconnected.", "no disconnected. status")
+        App.WaitFor(Function() Form.devStatus.lbltxt = "disconnected.", "no disconnected. status")
     End Sub
 
     <Fact>
